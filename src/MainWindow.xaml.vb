@@ -610,23 +610,24 @@ Class MainWindow
         End With
 
         If openDialog.ShowDialog = Forms.DialogResult.OK Then
+            ' AddExtension appends ".navproj" only when the user typed no extension, so a name
+            ' such as "Survey.v2" gets it here: the project file is always the one Save writes.
+            Dim ProjectFile As String = If(openDialog.FileName.EndsWith(".navproj", StringComparison.OrdinalIgnoreCase), openDialog.FileName, openDialog.FileName & ".navproj")
             ' CheckFileExists is off, so one dialog serves both New and Open. An existing file is
             ' loaded, and a missing one becomes a new project. Picking an existing file from "New
             ' project" therefore opens it rather than replacing it.
-            If File.Exists(openDialog.FileName) Then
-                Me.ActiveProject = New NavProject(FileFunctions.GetXDocumentFromFileName(openDialog.FileName))
+            If File.Exists(ProjectFile) Then
+                Me.ActiveProject = New NavProject(FileFunctions.GetXDocumentFromFileName(ProjectFile))
                 Me.ActiveProject.ProjectPath = openDialog.FileName.Substring(0, openDialog.FileName.Length - openDialog.SafeFileName.Length - 1)
             Else
                 Me.ActiveProject = New NavProject()
-                ' Cutting 8 characters removes ".navproj". This assumes the chosen name ends with
-                ' that extension; AddExtension only appends it when the user typed none.
-                Me.ActiveProject.Name = openDialog.SafeFileName.Substring(0, openDialog.SafeFileName.Length - 8)
+                Me.ActiveProject.Name = Path.GetFileNameWithoutExtension(ProjectFile)
                 Me.ActiveProject.ProjectPath = openDialog.FileName.Substring(0, openDialog.FileName.Length - openDialog.SafeFileName.Length - 1)
                 ' A new project starts with this pseudo-Mercator CRS with zero parameters until
                 ' the projection page changes it.
                 Me.ActiveProject.ProjectCRS = New ProjMercatorPseudo(New Ellipsoid, "NEW", "NEW", 0, 0, 0)
                 ' The project file is written at once, so a later Open of the same path finds it.
-                Me.ActiveProject.ToXmlDocument.Save(openDialog.FileName)
+                Me.ActiveProject.ToXmlDocument.Save(ProjectFile)
             End If
             ' The trailing backslash is required because the save handler joins this folder
             ' directly to the project name.

@@ -513,7 +513,7 @@ Public Class PageImportAscii
 
 
                 ' CSV counts as set only when both East and North are mapped; the other fields may
-                ' stay at None.
+                ' stay at None. A group without files, shown by its section button, stays set.
                 If FieldCsv.FieldX > 0 Then
                     If FieldCsv.FieldY > 0 Then
                         IsCsvSetted = True
@@ -523,6 +523,7 @@ Public Class PageImportAscii
                 Else
                     IsCsvSetted = False
                 End If
+                If FileCsv.Count = 0 Then IsCsvSetted = True
 
             Case PanelActive.Txt
                 'set all settings
@@ -556,6 +557,7 @@ Public Class PageImportAscii
                 Else
                     IsTxtSetted = False
                 End If
+                If FileTxt.Count = 0 Then IsTxtSetted = True
 
             Case PanelActive.P190
                 'set year
@@ -656,7 +658,7 @@ Public Class PageImportAscii
         ' "unix" is matched case-insensitively and reads the sample as POSIX seconds.
         If tbxFormatString.Text.ToLower = "unix" Then
             Dim PosixDouble As Double
-            If Double.TryParse(tbkSampleString.Text, PosixDouble) Then
+            If Double.TryParse(tbkSampleString.Text, NumberStyles.Float, CurrencyInfo, PosixDouble) Then
                 curDate = Formattings.ParsePosixTime(PosixDouble)
             Else
                 curDate = Nothing
@@ -990,7 +992,7 @@ Public Class PageImportAscii
         If FileCsv.Count > 0 Then
             'next, get the files for this type of settings
             For Each FilePath In FileCsv
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open)
+                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
                 Dim tmpList As New List(Of TrackLine)
                 Dim tmpAsync As New AsyncStreamImport
                 ' Without a name column, the file name is passed on instead. The same settings
@@ -1013,7 +1015,7 @@ Public Class PageImportAscii
         If FileTxt.Count > 0 Then
             'next, get the files for this type of settings
             For Each FilePath In FileTxt
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open)
+                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
                 Dim tmpList As New List(Of TrackLine)
                 Dim tmpAsync As New AsyncStreamImport
                 If FieldTxt.FieldName = 0 Then
@@ -1034,7 +1036,7 @@ Public Class PageImportAscii
         If File190.Count > 0 Then
             'next, get the files for this type of settings
             For Each FilePath In File190
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open)
+                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
                 Dim tmpList As New List(Of TrackLine)
                 Dim tmpAsync As New AsyncStreamImport
                 ' P190 takes only the survey year, not a column mapping.
@@ -1051,7 +1053,7 @@ Public Class PageImportAscii
         If FileCnv.Count > 0 Then
             'next, get the files for this type of settings
             For Each FilePath In FileCnv
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open)
+                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
                 Dim tmpList As New List(Of TrackLine)
                 Dim tmpAsync As New AsyncStreamImport
                 If FieldCnv.FieldName = 0 Then
@@ -1071,7 +1073,7 @@ Public Class PageImportAscii
         If FileLog.Count > 0 Then
             'next, get the files for this type of settings
             For Each FilePath In FileLog
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open)
+                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
                 Dim tmpList As New List(Of TrackLine)
                 Dim tmpAsync As New AsyncStreamImport
                 If FieldLog.FieldName = 0 Then

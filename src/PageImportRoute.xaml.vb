@@ -67,7 +67,7 @@ Public Class PageImportRoute
 
 
         For Each fn As String In FileRoute
-            Dim fs As New FileStream(fn, FileMode.Open)
+            Dim fs As New FileStream(fn, FileMode.Open, FileAccess.Read)
             Dim import As New AsyncStreamImport
             Dim fi As New FileInfo(fn)
             ' Cuts the last four characters, assuming a dot and a three-letter extension:

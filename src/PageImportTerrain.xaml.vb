@@ -69,17 +69,22 @@ Public Class PageImportTerrain
     Private Async Sub GotoWork()
 
         For Each fn As String In FileRoute
-            Dim fs As New FileStream(fn, FileMode.Open)
-            Dim import As New AsyncStreamImport
-            Dim fi As New FileInfo(fn)
-            ' Cuts the last four characters, assuming a dot and a three-letter extension:
-            ' "hill.asc" gives the key "hill".
-            Dim key As String = fi.Name.Substring(0, fi.Name.Length - 4)
-            Dim grd As ValrelioTerrain.Grid = Await import.GetTerrainDocumentAsync(fs, key)
-            Dim doc As XDocument = grd.ToXmlDocument
-            ' The output name comes from the grid's Name, not the input file. It is saved as .xdtm
-            ' in the project's DtmFolder, so grids with equal names overwrite each other.
-            doc.Save(RefProj.DtmFolder & "\" & Path.GetFileName(grd.Name) & ".xdtm")
+            Try
+                Dim fs As New FileStream(fn, FileMode.Open, FileAccess.Read)
+                Dim import As New AsyncStreamImport
+                Dim fi As New FileInfo(fn)
+                ' Cuts the last four characters, assuming a dot and a three-letter extension:
+                ' "hill.asc" gives the key "hill".
+                Dim key As String = fi.Name.Substring(0, fi.Name.Length - 4)
+                Dim grd As ValrelioTerrain.Grid = Await import.GetTerrainDocumentAsync(fs, key)
+                Dim doc As XDocument = grd.ToXmlDocument
+                ' The output name comes from the grid's Name, not the input file. It is saved as
+                ' .xdtm in the project's DtmFolder, so grids with equal names overwrite each other.
+                doc.Save(RefProj.DtmFolder & "\" & Path.GetFileName(grd.Name) & ".xdtm")
+            Catch ex As Exception
+                ' A file that cannot be read, such as a GeoPak lattice, is reported and skipped.
+                MessageBox.Show("Terrain import failed: " & fn & vbCrLf & ex.Message)
+            End Try
         Next
         ' Reached only after the loop ends, so the bar hides and Done enables once every file is
         ' written.

@@ -234,11 +234,12 @@ Public Class PageRouteEdit
                 Else
                     ' The segment joins points IdToChange and IdToChange+1. Only chords shorter
                     ' than twice the radius are accepted, so points 10 apart need a radius above
-                    ' 5. When the check fails, the sub exits with the panel still open and the
-                    ' list unchanged.
+                    ' 5. When the check fails, the radius box is marked and the sub exits with the
+                    ' panel still open and the list unchanged.
                     If ValrelioMathLib.Geometry.Distance2D(RouteDefinitionPoints(IdToChange).Easting, RouteDefinitionPoints(IdToChange).Northing,
                        RouteDefinitionPoints(IdToChange + 1).Easting, RouteDefinitionPoints(IdToChange + 1).Northing) >= (val03 * 2.0) Then
                         noerror = True
+                        txtRadious.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HBE, &H8C))
                         Exit Sub
                     End If
                     RouteDefinitionSegments(IdToChange).IsArc = True

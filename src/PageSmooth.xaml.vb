@@ -163,8 +163,9 @@ Public Class PageSmooth
                     chkKP.IsChecked = True
                     chkDCC.IsChecked = True
                 End If
-                ' With no route files, the panel can still be opened, but Apply stays disabled.
-                btnKpDccApply.IsEnabled = IsRouteAvail
+                ' With no route files, the panel can still be opened, but Apply stays disabled, as
+                ' it does while an edit runs (Apply disabled all four buttons).
+                btnKpDccApply.IsEnabled = IsRouteAvail AndAlso btnDespikeApply.IsEnabled
             Case PanelActive.Elevation
                 btnDespike.SetResourceReference(StyleProperty, "SettingSectionButtons")
                 btnSmooth.SetResourceReference(StyleProperty, "SettingSectionButtons")
@@ -180,7 +181,7 @@ Public Class PageSmooth
                     cbxTerrains.SelectedIndex = 0
                     chkElevationOverride.IsChecked = True
                 End If
-                btnTerrainApply.IsEnabled = IsTerrainAvail
+                btnTerrainApply.IsEnabled = IsTerrainAvail AndAlso btnDespikeApply.IsEnabled
 
         End Select
 
@@ -200,79 +201,85 @@ Public Class PageSmooth
         'Loading the selected tracks
         Dim TrackToBeEditResult As List(Of TrackLine) = New List(Of TrackLine)
 
-        ' The items are the bound Tracks entries, so Checked reflects the user's ticks in the
-        ' list.
-        For Each checkBox As CheckBoxItem In lbXnav.Items
-            If checkBox.Checked Then
-                Settings.TrackFiles.Add(New TrackLine(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & checkBox.Name & ".xnav")))
-            End If
-        Next
+        Try
+            ' The items are the bound Tracks entries, so Checked reflects the user's ticks in the
+            ' list.
+            For Each checkBox As CheckBoxItem In lbXnav.Items
+                If checkBox.Checked Then
+                    Settings.TrackFiles.Add(New TrackLine(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & checkBox.Name & ".xnav")))
+                End If
+            Next
 
-        Select Case ActivePage
-            Case PanelActive.Despike
-                'Setting edit despike
-                Select Case cbxDespikeValue.SelectedIndex
-                    Case 0
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Easting
-                    Case 1
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Northing
-                    Case 2
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Elevation
-                End Select
-                ' Slider ranges from the XAML: radius 1 to 9999 (default 500), tolerance 0.1 to
-                ' 999.999 (default 50.0).
-                Settings.SpikeRange = sldDespikeRadious.Value
-                Settings.SpikeTollerance = sldDespikeTollerance.Value
-                TrackToBeEditResult = Await DoEdit.DespikeTracksAsync(Settings)
+            Select Case ActivePage
+                Case PanelActive.Despike
+                    'Setting edit despike
+                    Select Case cbxDespikeValue.SelectedIndex
+                        Case 0
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Easting
+                        Case 1
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Northing
+                        Case 2
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Elevation
+                    End Select
+                    ' Slider ranges from the XAML: radius 1 to 9999 (default 500), tolerance 0.1 to
+                    ' 999.999 (default 50.0).
+                    Settings.SpikeRange = sldDespikeRadious.Value
+                    Settings.SpikeTollerance = sldDespikeTollerance.Value
+                    TrackToBeEditResult = Await DoEdit.DespikeTracksAsync(Settings)
 
-            Case PanelActive.Smooth
+                Case PanelActive.Smooth
 
-                'Setting edit smooth
-                Select Case cbxSmoothValue.SelectedIndex
-                    Case 0
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Easting
-                    Case 1
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Northing
-                    Case 2
-                        Settings.ValueToEdit = AsyncTrackEdit.EditValue.Elevation
-                End Select
-                ' Iterations range from 0 to 9999 (default 5), and radius from 1 to 9999 (default
-                ' 30).
-                Settings.SmoothIterations = sldSmoothIterations.Value
-                Settings.SmoothRange = sldSmoothRadious.Value
-                TrackToBeEditResult = Await DoEdit.SmoothTracksAsync(Settings)
+                    'Setting edit smooth
+                    Select Case cbxSmoothValue.SelectedIndex
+                        Case 0
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Easting
+                        Case 1
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Northing
+                        Case 2
+                            Settings.ValueToEdit = AsyncTrackEdit.EditValue.Elevation
+                    End Select
+                    ' Iterations range from 0 to 9999 (default 5), and radius from 1 to 9999 (default
+                    ' 30).
+                    Settings.SmoothIterations = sldSmoothIterations.Value
+                    Settings.SmoothRange = sldSmoothRadious.Value
+                    TrackToBeEditResult = Await DoEdit.SmoothTracksAsync(Settings)
 
-            Case PanelActive.KpDcc
-                'Setting edit kp-dcc
-                If cbxRoutes.SelectedIndex >= 0 Then
-                    ' Route names are listed without extension, so ".xrte" is appended here to
-                    ' rebuild the file path.
-                    Settings.RefRoute = New Route(FileFunctions.GetXDocumentFromFileName(RefProj.RouteFolder & "\" & cbxRoutes.SelectedItem.ToString & ".xrte"))
-                    Settings.IsKpComputed = chkKP.IsChecked
-                    Settings.IsDccComputed = chkDCC.IsChecked
-                    ' If both boxes are unchecked, no computation runs and the result list stays
-                    ' empty.
-                    If Settings.IsKpComputed Or Settings.IsDccComputed Then
-                        TrackToBeEditResult = Await DoEdit.GetTrackKpDccAsync(Settings)
+                Case PanelActive.KpDcc
+                    'Setting edit kp-dcc
+                    If cbxRoutes.SelectedIndex >= 0 Then
+                        ' Route names are listed without extension, so ".xrte" is appended here to
+                        ' rebuild the file path.
+                        Settings.RefRoute = New Route(FileFunctions.GetXDocumentFromFileName(RefProj.RouteFolder & "\" & cbxRoutes.SelectedItem.ToString & ".xrte"))
+                        Settings.IsKpComputed = chkKP.IsChecked
+                        Settings.IsDccComputed = chkDCC.IsChecked
+                        ' If both boxes are unchecked, no computation runs and the result list stays
+                        ' empty.
+                        If Settings.IsKpComputed Or Settings.IsDccComputed Then
+                            TrackToBeEditResult = Await DoEdit.GetTrackKpDccAsync(Settings)
+                        End If
                     End If
-                End If
 
-            Case PanelActive.Elevation
-                'Setting edit elevation
-                If cbxTerrains.SelectedIndex >= 0 Then
-                    Settings.RefTerrain = New ValrelioTerrain.Grid(FileFunctions.GetXDocumentFromFileName(RefProj.DtmFolder & "\" & cbxTerrains.SelectedItem.ToString & ".xdtm"))
-                    Settings.IsElevationOverrideAll = chkElevationOverride.IsChecked
-                    TrackToBeEditResult = Await DoEdit.GetTrackElevetionAsync(Settings)
-                End If
+                Case PanelActive.Elevation
+                    'Setting edit elevation
+                    If cbxTerrains.SelectedIndex >= 0 Then
+                        Settings.RefTerrain = New ValrelioTerrain.Grid(FileFunctions.GetXDocumentFromFileName(RefProj.DtmFolder & "\" & cbxTerrains.SelectedItem.ToString & ".xdtm"))
+                        Settings.IsElevationOverrideAll = chkElevationOverride.IsChecked
+                        TrackToBeEditResult = Await DoEdit.GetTrackElevetionAsync(Settings)
+                    End If
 
-        End Select
+            End Select
 
-        'Save all tracklines
-        For Each TrackLine As TrackLine In TrackToBeEditResult
-            ' Overwrites the track file in the project's track folder, named after TrackLine.Name
-            ' with ".xnav".
-            TrackLine.ToXmlDocument.Save(RefProj.TrackFolder & "\" & TrackLine.Name & ".xnav")
-        Next
+            'Save all tracklines
+            For Each TrackLine As TrackLine In TrackToBeEditResult
+                ' Overwrites the track file in the project's track folder, named after TrackLine.Name
+                ' with ".xnav".
+                TrackLine.ToXmlDocument.Save(RefProj.TrackFolder & "\" & TrackLine.Name & ".xnav")
+            Next
+        Catch ex As Exception
+            ' A track, route or terrain that cannot be read or saved ends the edit; the buttons
+            ' below come back either way.
+            MessageBox.Show("Edit failed: " & ex.Message)
+        End Try
 
         btnDespikeApply.IsEnabled = True
         btnSmoothApply.IsEnabled = True

@@ -179,5 +179,9 @@ Public Class ucFieldListItem
                 IsToggleVisible = Visibility.Collapsed
                 IsFormatVisible = Visibility.Visible
         End Select
+        ' The label and the format follow a new column on screen too.
+        OnPropertyChanged("Value")
+        OnPropertyChanged("FormatString")
+        OnPropertyChanged("IsMetric")
     End Sub
 End Class

@@ -10,7 +10,15 @@ Imports NavManagerCommons
 Public Class ucKpFlagProperty
     Public Shared ReadOnly ActiveSettingsProperty As DependencyProperty = DependencyProperty.Register(
         "ActiveSettings", GetType(FlagKpProperties), GetType(ucKpFlagProperty),
-        New FrameworkPropertyMetadata(New FlagKpProperties, FrameworkPropertyMetadataOptions.AffectsRender))
+        New FrameworkPropertyMetadata(New FlagKpProperties, FrameworkPropertyMetadataOptions.AffectsRender, AddressOf ActiveSettings_Changed))
+
+    ''' <summary>
+    ''' A binding or XAML sets the dependency property directly; this hands the value on to the
+    ''' ActiveSettings setter, so the panel edits that object.
+    ''' </summary>
+    Private Shared Sub ActiveSettings_Changed(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        CType(d, ucKpFlagProperty).ActiveSettings = CType(e.NewValue, FlagKpProperties)
+    End Sub
 
     Private iSet As FlagKpProperties
     ''' <summary>Properties to edit</summary>
@@ -39,29 +47,33 @@ Public Class ucKpFlagProperty
         ' Items are plain font names sorted alphabetically, and SettingChanged finds the stored
         ' name by string equality. A name that is not installed leaves nothing selected, and
         ' FontName stays unchanged.
-        For Each Schrift As Media.FontFamily In Media.Fonts.SystemFontFamilies.OrderBy(Function(s) s.Source).ToList
-            cbxFontName.Items.Add(Schrift.Source)
-        Next
+        ' The lists are filled on the first load only: Loaded runs again each time the control is
+        ' shown again (a tab switch), and would add every item a second time.
+        If cbxShapeType.Items.Count = 0 Then
+            For Each Schrift As Media.FontFamily In Media.Fonts.SystemFontFamilies.OrderBy(Function(s) s.Source).ToList
+                cbxFontName.Items.Add(Schrift.Source)
+            Next
 
-        cbxShapeType.Items.Add(FlagKpProperties.FlagType.Circle)
-        cbxShapeType.Items.Add(FlagKpProperties.FlagType.Square)
-        cbxShapeType.Items.Add(FlagKpProperties.FlagType.Diamond)
-        ' The item index equals the number of decimals: index 3 is "0.123", three decimals.
-        cbxDecimals.Items.Add("0")
-        cbxDecimals.Items.Add("0.1")
-        cbxDecimals.Items.Add("0.12")
-        cbxDecimals.Items.Add("0.123")
-        cbxDecimals.Items.Add("0.1234")
-        cbxDecimals.Items.Add("0.12345")
-        cbxDrawSide.Items.Add(FlagKpProperties.Sides.right)
-        cbxDrawSide.Items.Add(FlagKpProperties.Sides.left)
+            cbxShapeType.Items.Add(FlagKpProperties.FlagType.Circle)
+            cbxShapeType.Items.Add(FlagKpProperties.FlagType.Square)
+            cbxShapeType.Items.Add(FlagKpProperties.FlagType.Diamond)
+            ' The item index equals the number of decimals: index 3 is "0.123", three decimals.
+            cbxDecimals.Items.Add("0")
+            cbxDecimals.Items.Add("0.1")
+            cbxDecimals.Items.Add("0.12")
+            cbxDecimals.Items.Add("0.123")
+            cbxDecimals.Items.Add("0.1234")
+            cbxDecimals.Items.Add("0.12345")
+            cbxDrawSide.Items.Add(FlagKpProperties.Sides.right)
+            cbxDrawSide.Items.Add(FlagKpProperties.Sides.left)
 
-        ' Rotation and Decimals are selected by index, not by IndexOf, so these lists must stay in
-        ' this order.
-        cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg0)
-        cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg90)
-        cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg180)
-        cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg270)
+            ' Rotation and Decimals are selected by index, not by IndexOf, so these lists must stay in
+            ' this order.
+            cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg0)
+            cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg90)
+            cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg180)
+            cbxRotation.Items.Add(FlagKpProperties.FlagRotations.deg270)
+        End If
 
         ' Runs again now that the lists are filled. Before Loaded, every IndexOf returns -1.
         SettingChanged()
