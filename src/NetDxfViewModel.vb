@@ -531,6 +531,8 @@ Public Class NetDxfViewModel
     ' Leaving the control with a button held finishes the pan at the leave position.
     If e.MiddleButton = MouseButtonState.Pressed Or e.LeftButton = MouseButtonState.Pressed Then
       PanEnd(startPoint, e.GetPosition(Me))
+      ' The pan so far is applied, so a release after coming back in pans only from here.
+      startPoint = e.GetPosition(Me)
     End If
   End Sub
   Private Sub PanEnd(ByVal FromPoint As Point, ByVal ToPoint As Point)

@@ -105,8 +105,8 @@ Public Class PageExportCnv
 
     ''' <summary>
     ''' Async so the window stays responsive while each track is converted and written. Controls
-    ''' stay disabled until every checked track is done, so nothing can be changed or restarted
-    ''' mid-export.
+    ''' stay disabled until every checked track is done or the export has failed, so nothing can
+    ''' be changed or restarted mid-export.
     ''' </summary>
     Private Async Sub btnExport_Click(sender As Object, e As RoutedEventArgs) Handles btnExport.Click
         Dim aF As New Forms.FolderBrowserDialog
@@ -133,25 +133,31 @@ Public Class PageExportCnv
             aDataFields.FishLayback = chkFishLayback.IsChecked
             aDataFields.FishOffset = chkFishOffset.IsChecked
             aCun.Fields = aDataFields
-            For Each aT As Object In lbXnav.Items
-                Dim aC As NavManagerCommons.CheckBoxItem = aT
-                If aC.Checked = True Then
-                    ' The file name comes from the list entry, so a track file must sit in
-                    ' TrackFolder with the .xnav extension.
-                    aCun.TrackFile = FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & aC.Name & ".xnav")
-                    Dim aExp As String
-                    ' One arguments object serves every track: the field choices stay fixed and
-                    ' only TrackFile changes. Tracks are processed one at a time, each awaited
-                    ' before the next.
-                    aExp = Await RefCoda.GetCodaDocumentAsync(aCun)
-                    Dim OutPath As String = ExpDir & "\" & aC.Name & ".cnv"
-                    ' False overwrites any existing .cnv of the same name. Encoding.UTF8 makes
-                    ' StreamWriter write a byte order mark first.
-                    Using objWriter As New System.IO.StreamWriter(OutPath, False, System.Text.Encoding.UTF8)
-                        Await objWriter.WriteAsync(aExp)
-                    End Using
-                End If
-            Next
+            Try
+                For Each aT As Object In lbXnav.Items
+                    Dim aC As NavManagerCommons.CheckBoxItem = aT
+                    If aC.Checked = True Then
+                        ' The file name comes from the list entry, so a track file must sit in
+                        ' TrackFolder with the .xnav extension.
+                        aCun.TrackFile = FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & aC.Name & ".xnav")
+                        Dim aExp As String
+                        ' One arguments object serves every track: the field choices stay fixed and
+                        ' only TrackFile changes. Tracks are processed one at a time, each awaited
+                        ' before the next.
+                        aExp = Await RefCoda.GetCodaDocumentAsync(aCun)
+                        Dim OutPath As String = ExpDir & "\" & aC.Name & ".cnv"
+                        ' False overwrites any existing .cnv of the same name. Encoding.UTF8 makes
+                        ' StreamWriter write a byte order mark first.
+                        Using objWriter As New System.IO.StreamWriter(OutPath, False, System.Text.Encoding.UTF8)
+                            Await objWriter.WriteAsync(aExp)
+                        End Using
+                    End If
+                Next
+            Catch ex As Exception
+                ' A track that cannot be read or a file that cannot be written ends the export; the
+                ' controls come back either way.
+                MessageBox.Show("CNV export failed: " & ex.Message)
+            End Try
 
             EnableAll()
         End If

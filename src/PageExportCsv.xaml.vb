@@ -289,8 +289,8 @@ Public Class PageExportCsv
 
     ''' <summary>
     ''' Controls are disabled before the first Await so the field list, track ticks and Export
-    ''' cannot change or start a second export while the output is built; EnableAll runs only after
-    ''' the file is written.
+    ''' cannot change or start a second export while the output is built; EnableAll runs only once
+    ''' the file is written or the export has failed.
     ''' </summary>
     Private Async Sub btnExport_Click(sender As Object, e As RoutedEventArgs) Handles btnExport.Click
         Dim FileDiag As New SaveFileDialog
@@ -309,39 +309,45 @@ Public Class PageExportCsv
                 Dim Exporter As New FilesToCsv
                 Dim ExportArgs As New FilesToCsv.ExportArguments
 
-                ExportArgs.FieldSeparator = CChar(cbxDelimiter.Text)
-                ExportArgs.AddHeaderLine = True
-                ExportArgs.TrackFiles = New List(Of System.Xml.Linq.XDocument)
-                For Each track In lbXnav.Items
-                    Dim value = DirectCast(track, CheckBoxItem)
-                    If value.Checked Then
-                        ' A ticked name becomes a path by adding the project's track folder and
-                        ' the .xnav extension, e.g. name Line01 gives TrackFolder\Line01.xnav.
-                        ' Unticked tracks are left out.
-                        ExportArgs.TrackFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder + "\" +
-                                                  value.Name + ".xnav"))
-                    End If
-                Next
-                ExportArgs.Fields = New List(Of FilesToCsv.FormattedField)
-                ' Items are read in list order, so the order shown in the list box is the column
-                ' order in the file.
-                For Each formatField In lbxSelectedFields.Items
-                    Dim ConvertedField As New FilesToCsv.FormattedField
-                    Dim value = DirectCast(formatField, ucFieldListItem)
-                    ConvertedField.FormatString = value.FormatString
-                    ConvertedField.IsMetric = value.IsMetric
-                    ConvertedField.Value = value.ValueField
-                    ExportArgs.Fields.Add(ConvertedField)
-                Next
-                ' The whole CSV text is built before the file is opened, so the target file is
-                ' only created or overwritten once the content is ready.
-                Dim CsvOutput = Await Exporter.GetCsvDocumentsAsync(ExportArgs)
-                ' Passing False for append replaces any existing file; Encoding.UTF8 writes a byte
-                ' order mark at the start.
-                Dim csvSW As New StreamWriter(csvFileName, False, Encoding.UTF8)
-                Using (csvSW)
-                    Await csvSW.WriteAsync(CsvOutput)
-                End Using
+                Try
+                    ExportArgs.FieldSeparator = CChar(cbxDelimiter.Text)
+                    ExportArgs.AddHeaderLine = True
+                    ExportArgs.TrackFiles = New List(Of System.Xml.Linq.XDocument)
+                    For Each track In lbXnav.Items
+                        Dim value = DirectCast(track, CheckBoxItem)
+                        If value.Checked Then
+                            ' A ticked name becomes a path by adding the project's track folder and
+                            ' the .xnav extension, e.g. name Line01 gives TrackFolder\Line01.xnav.
+                            ' Unticked tracks are left out.
+                            ExportArgs.TrackFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder + "\" +
+                                                      value.Name + ".xnav"))
+                        End If
+                    Next
+                    ExportArgs.Fields = New List(Of FilesToCsv.FormattedField)
+                    ' Items are read in list order, so the order shown in the list box is the column
+                    ' order in the file.
+                    For Each formatField In lbxSelectedFields.Items
+                        Dim ConvertedField As New FilesToCsv.FormattedField
+                        Dim value = DirectCast(formatField, ucFieldListItem)
+                        ConvertedField.FormatString = value.FormatString
+                        ConvertedField.IsMetric = value.IsMetric
+                        ConvertedField.Value = value.ValueField
+                        ExportArgs.Fields.Add(ConvertedField)
+                    Next
+                    ' The whole CSV text is built before the file is opened, so the target file is
+                    ' only created or overwritten once the content is ready.
+                    Dim CsvOutput = Await Exporter.GetCsvDocumentsAsync(ExportArgs)
+                    ' Passing False for append replaces any existing file; Encoding.UTF8 writes a byte
+                    ' order mark at the start.
+                    Dim csvSW As New StreamWriter(csvFileName, False, Encoding.UTF8)
+                    Using (csvSW)
+                        Await csvSW.WriteAsync(CsvOutput)
+                    End Using
+                Catch ex As Exception
+                    ' A track that cannot be read or a target file that is locked ends the export;
+                    ' the controls come back either way.
+                    System.Windows.MessageBox.Show("CSV export failed: " & ex.Message)
+                End Try
                 EnableAll()
             End If
         End With

@@ -199,26 +199,32 @@ Public Class PageExportDxf
             GetUI()
             arg.ExportStyle = DxfStyle
             arg.UseElevation = chkElevation.IsChecked
-            arg.TrackFiles = New List(Of Xml.Linq.XDocument)
-            For Each track As CheckBoxItem In lbXnav.Items
-                If (track.Checked) Then
-                    ' Names are stored without extension, so a track "Line01" is read from
-                    ' TrackFolder\Line01.xnav. Unticked items are skipped.
-                    arg.TrackFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder + "\" + track.Name + ".xnav"))
-                End If
-            Next
-            arg.RouteFiles = New List(Of Xml.Linq.XDocument)
-            For Each rte As CheckBoxItem In lbXrte.Items
-                If (rte.Checked) Then
-                    ' Same rule for routes: "R1" is read from RouteFolder\R1.xrte.
-                    arg.RouteFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.RouteFolder + "\" + rte.Name + ".xrte"))
-                End If
-            Next
-            Dim docu As New netDxf.DxfDocument
-            docu = Await exprt.GetDxfDocumentAsync(arg)
-            ' The await resumes on the UI thread, so the file is saved and the controls are
-            ' enabled again on that thread.
-            docu.Save(ExportFilePath)
+            Try
+                arg.TrackFiles = New List(Of Xml.Linq.XDocument)
+                For Each track As CheckBoxItem In lbXnav.Items
+                    If (track.Checked) Then
+                        ' Names are stored without extension, so a track "Line01" is read from
+                        ' TrackFolder\Line01.xnav. Unticked items are skipped.
+                        arg.TrackFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder + "\" + track.Name + ".xnav"))
+                    End If
+                Next
+                arg.RouteFiles = New List(Of Xml.Linq.XDocument)
+                For Each rte As CheckBoxItem In lbXrte.Items
+                    If (rte.Checked) Then
+                        ' Same rule for routes: "R1" is read from RouteFolder\R1.xrte.
+                        arg.RouteFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.RouteFolder + "\" + rte.Name + ".xrte"))
+                    End If
+                Next
+                Dim docu As New netDxf.DxfDocument
+                docu = Await exprt.GetDxfDocumentAsync(arg)
+                ' The await resumes on the UI thread, so the file is saved and the controls are
+                ' enabled again on that thread.
+                docu.Save(ExportFilePath)
+            Catch ex As Exception
+                ' A file that cannot be read or saved ends the export; the controls come back either
+                ' way.
+                MessageBox.Show("DXF export failed: " & ex.Message)
+            End Try
             ' Turns the layer boxes back on only for lists that have items. Elevation, Export and
             ' Done always come back.
             EnableAll()

@@ -200,30 +200,36 @@ Public Class PageExportKml
         arg.ExportStyle = DxfStyle
         arg.UseElevation = chkElevation.IsChecked
         arg.CRS = RefProj.ProjectCRS
-        arg.TrackFiles = New List(Of Xml.Linq.XDocument)
-        ' lbXnav.Items are the CheckBoxItem objects from Tracks. A Checked value of Nothing counts
-        ' as not selected, so only explicitly ticked files are exported.
-        For Each it As CheckBoxItem In lbXnav.Items
-            If it.Checked Then
-                ' The file path is the project's track folder joined to the listed name with a
-                ' backslash, plus the .xnav extension the listed names leave out.
-                arg.TrackFiles.Add(
+        Try
+            arg.TrackFiles = New List(Of Xml.Linq.XDocument)
+            ' lbXnav.Items are the CheckBoxItem objects from Tracks. A Checked value of Nothing counts
+            ' as not selected, so only explicitly ticked files are exported.
+            For Each it As CheckBoxItem In lbXnav.Items
+                If it.Checked Then
+                    ' The file path is the project's track folder joined to the listed name with a
+                    ' backslash, plus the .xnav extension the listed names leave out.
+                    arg.TrackFiles.Add(
+                        FileFunctions.GetXDocumentFromFileName(
+                        RefProj.TrackFolder & "\" & it.Name & ".xnav"))
+                End If
+            Next
+            arg.RouteFiles = New List(Of Xml.Linq.XDocument)
+            For Each it As CheckBoxItem In lbXrte.Items
+                If it.Checked Then
+                    arg.RouteFiles.Add(
                     FileFunctions.GetXDocumentFromFileName(
-                    RefProj.TrackFolder & "\" & it.Name & ".xnav"))
-            End If
-        Next
-        arg.RouteFiles = New List(Of Xml.Linq.XDocument)
-        For Each it As CheckBoxItem In lbXrte.Items
-            If it.Checked Then
-                arg.RouteFiles.Add(
-                FileFunctions.GetXDocumentFromFileName(
-                    RefProj.RouteFolder & "\" & it.Name & ".xrte"))
-            End If
-        Next
+                        RefProj.RouteFolder & "\" & it.Name & ".xrte"))
+                End If
+            Next
 
-        Dim x As New Xml.Linq.XDocument
-        x = Await k.GetKmlDocumentAsync(arg)
-        x.Save(fn)
+            Dim x As New Xml.Linq.XDocument
+            x = Await k.GetKmlDocumentAsync(arg)
+            x.Save(fn)
+        Catch ex As Exception
+            ' A file that cannot be read or saved ends the export; the controls come back either
+            ' way.
+            MessageBox.Show("KML export failed: " & ex.Message)
+        End Try
 
         EnableAll()
     End Sub

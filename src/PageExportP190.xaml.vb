@@ -356,7 +356,8 @@ Public Class PageExportP190
         End If
         Me.cbxCoordinateLocation.IsEnabled = True
         Me.cbxVerticalDatum.IsEnabled = True
-        Me.txtCoordinateLocation.IsEnabled = True
+        ' As in cbxCoordinateLocation_SelectionChanged, only Other (index 8) takes a description.
+        Me.txtCoordinateLocation.IsEnabled = (Me.cbxCoordinateLocation.SelectedIndex = 8)
         Me.txtDepthPosition.IsEnabled = True
         Me.txtLinePrefix.IsEnabled = True
         Me.pgbExport.Visibility = System.Windows.Visibility.Collapsed
@@ -433,22 +434,28 @@ Public Class PageExportP190
 
             Arguments.WriteHeaderRecords = Me.chkHeader.IsChecked
 
-            'Step through all Xnav files
-            For Each item As CheckBoxItem In lbXnav.Items
-                If item.Checked Then
-                    'Step 1: Get the Xnav file and put it in the arguments
-                    Arguments.TrackFile = GetXDocumentFromFileName(Me.RefProj.TrackFolder + "\" + item.Name + ".xnav")
-                    Dim P190result As String = Await Exporter.GetP190DocumentAsync(Arguments)
-                    'Step 3 Makeoutput file path in target folder and store result.
-                    Dim outFilename As String = OutFolder + "\" + item.Name + ".190"
-                    ' False overwrites an existing output file. UTF8Encoding(False) writes no
-                    ' byte-order mark, so the first record starts in column 1.
-                    Using outF As StreamWriter = New StreamWriter(outFilename, False, New Text.UTF8Encoding(False))
-                        Await outF.WriteAsync(P190result)
-                    End Using
+            Try
+                'Step through all Xnav files
+                For Each item As CheckBoxItem In lbXnav.Items
+                    If item.Checked Then
+                        'Step 1: Get the Xnav file and put it in the arguments
+                        Arguments.TrackFile = GetXDocumentFromFileName(Me.RefProj.TrackFolder + "\" + item.Name + ".xnav")
+                        Dim P190result As String = Await Exporter.GetP190DocumentAsync(Arguments)
+                        'Step 3 Makeoutput file path in target folder and store result.
+                        Dim outFilename As String = OutFolder + "\" + item.Name + ".190"
+                        ' False overwrites an existing output file. UTF8Encoding(False) writes no
+                        ' byte-order mark, so the first record starts in column 1.
+                        Using outF As StreamWriter = New StreamWriter(outFilename, False, New Text.UTF8Encoding(False))
+                            Await outF.WriteAsync(P190result)
+                        End Using
 
-                End If
-            Next
+                    End If
+                Next
+            Catch ex As Exception
+                ' A track that cannot be read or a file that cannot be written ends the export; the
+                ' controls come back either way.
+                MessageBox.Show("P1/90 export failed: " & ex.Message)
+            End Try
 
             Me.EnableAll()
 

@@ -55,7 +55,8 @@ Public Class PageGraphView
             Exit Sub
         End If
 
-        If lbXnav.Items.Count = 0 Then
+        ' A new list source (the page loading again) clears the selection and raises this too.
+        If lbXnav.Items.Count = 0 OrElse lbXnav.SelectedValue Is Nothing Then
             If Not ProfileGraph Is Nothing Then
                 Dim Void = New ProfileViewModel
                 ProfileGraph.Model = Void.Model

@@ -862,11 +862,11 @@ Partial Public Class PageP190Header : Inherits Page
     End Sub
 
     Private Sub daySurveyDate_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs) Handles daySurveyDate.SelectedDateChanged
-        HeaderInfo.SurveyDate = daySurveyDate.SelectedDate.Value
+        HeaderInfo.SurveyDate = daySurveyDate.SelectedDate
     End Sub
 
     Private Sub dayTapeDate_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs) Handles dayTapeDate.SelectedDateChanged
-        HeaderInfo.TapeDate = dayTapeDate.SelectedDate.Value
+        HeaderInfo.TapeDate = dayTapeDate.SelectedDate
     End Sub
 
     Private Sub txtAnnotation_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtAnnotation.TextChanged

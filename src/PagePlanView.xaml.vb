@@ -167,11 +167,14 @@ Public Class PagePlanView
 
         ViewDxf.BackgroundColor = BgColorTmp
 
-        ' manage layer visibility
-        For Each dxfLay In Layers
-            ' Layers are looked up by name, so every Name must exist in RefDxf.Layers.
-            RefDxf.Layers(dxfLay.Name).IsVisible = dxfLay.Checked
-        Next
+        ' manage layer visibility; Layers is set once the plan has loaded, and never without a
+        ' project path.
+        If Layers IsNot Nothing Then
+            For Each dxfLay In Layers
+                ' Layers are looked up by name, so every Name must exist in RefDxf.Layers.
+                RefDxf.Layers(dxfLay.Name).IsVisible = dxfLay.Checked
+            Next
+        End If
 
         ViewDxf.UpdateData(RefDxf, True)
 

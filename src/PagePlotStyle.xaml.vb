@@ -104,8 +104,8 @@ Public Class PagePlotStyle
         ' posiziono sulla prima tab
         ActivePage = AvailableTabs.Trackplot
         ' On the first call the controls hold no style values yet, and the font combos have no
-        ' selection. The copy step would call ToString on a Nothing SelectedItem and throw, or
-        ' overwrite RefStyle with blank values. IsLoading skips that step for this one call.
+        ' selection. The copy step would overwrite RefStyle with blank values. IsLoading skips
+        ' that step for this one call.
         IsLoading = True
         ChangeTab(ActivePage)
         IsLoading = False
@@ -129,9 +129,8 @@ Public Class PagePlotStyle
             Select Case ActivePage
                 Case AvailableTabs.Trackplot
                     ' SelectedItem is Nothing when no font is selected, for example after IndexOf
-                    ' below found no match. In that case ToString throws before the rest of the
-                    ' tab is stored.
-                    RefStyle.TrackStyle.TrackFontName = cbxTrackFontName.SelectedItem.ToString
+                    ' below found no match (the font is not installed). The stored name is kept.
+                    If cbxTrackFontName.SelectedItem IsNot Nothing Then RefStyle.TrackStyle.TrackFontName = cbxTrackFontName.SelectedItem.ToString
                     ' Combo indices are stored directly as style values. The item order in each
                     ' combo must match the numbering the style expects.
                     RefStyle.TrackStyle.TrackFontAlign = cbxTrackFontAlign.SelectedIndex
@@ -144,7 +143,7 @@ Public Class PagePlotStyle
                     RefStyle.TrackStyle.TrackStyle = cbxTrackStyle.SelectedIndex
                     If Double.TryParse(txtTrackSize.Text, AnyNumb, InvCult, TempDouble) Then RefStyle.TrackStyle.TrackSize = TempDouble
                     RefStyle.TrackStyle.TrackColor = ucpTrackColor.SelectedColor
-                    RefStyle.TrackStyle.LabelFontName = cbxLabelFontName.SelectedItem.ToString
+                    If cbxLabelFontName.SelectedItem IsNot Nothing Then RefStyle.TrackStyle.LabelFontName = cbxLabelFontName.SelectedItem.ToString
                     RefStyle.TrackStyle.LabelFontAlign = cbxLabelFontAlign.SelectedIndex
                     If Double.TryParse(txtLabelFontHeight.Text, AnyNumb, InvCult, TempDouble) Then RefStyle.TrackStyle.LabelFontHeight = TempDouble
                     If Double.TryParse(txtLabelFontWidth.Text, AnyNumb, InvCult, TempDouble) Then RefStyle.TrackStyle.LabelFontWidth = TempDouble
@@ -162,7 +161,7 @@ Public Class PagePlotStyle
                     If Double.TryParse(txtOrientationAngle.Text, AnyNumb, InvCult, TempDouble) Then RefStyle.TrackStyle.OrientationAngle = TempDouble
 
                 Case AvailableTabs.RoutePoint
-                    RefStyle.RoutePointsStyle.FontName = cbxTPFontName.SelectedItem.ToString
+                    If cbxTPFontName.SelectedItem IsNot Nothing Then RefStyle.RoutePointsStyle.FontName = cbxTPFontName.SelectedItem.ToString
                     If Double.TryParse(txtTPFontSize.Text, AnyNumb, InvCult, TempDouble) Then RefStyle.RoutePointsStyle.FontSize = TempDouble
                     ' The shape is saved by its text through MarkTypeStringToEnum but loaded by
                     ' SelectedIndex. For the round trip to hold, ListMarkTypes must list the marks
