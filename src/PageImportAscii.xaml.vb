@@ -989,108 +989,115 @@ Public Class PageImportAscii
         PopulateWorkList()
         WorkListBox.ItemsSource = WorkProgress
 
-        If FileCsv.Count > 0 Then
-            'next, get the files for this type of settings
-            For Each FilePath In FileCsv
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                Dim tmpList As New List(Of TrackLine)
-                Dim tmpAsync As New AsyncStreamImport
-                ' Without a name column, the file name is passed on instead. The same settings
-                ' object serves every file of the group, so FileName is overwritten on each pass.
-                If FieldCsv.FieldName = 0 Then
-                    Dim tmpDirInfo As New FileInfo(FilePath)
-                    FieldCsv.FileName = tmpDirInfo.Name
-                End If
-
-                tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldCsv)
-                For Each NewTrack In tmpList
-                    Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
-                    If TrackPath IsNot Nothing Then
-                        NewTrack.ToXmlDocument.Save(TrackPath)
+        Try
+            If FileCsv.Count > 0 Then
+                'next, get the files for this type of settings
+                For Each FilePath In FileCsv
+                    Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpAsync As New AsyncStreamImport
+                    ' Without a name column, the file name is passed on instead. The same settings
+                    ' object serves every file of the group, so FileName is overwritten on each pass.
+                    If FieldCsv.FieldName = 0 Then
+                        Dim tmpDirInfo As New FileInfo(FilePath)
+                        FieldCsv.FileName = tmpDirInfo.Name
                     End If
+
+                    tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldCsv)
+                    For Each NewTrack In tmpList
+                        Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
+                        If TrackPath IsNot Nothing Then
+                            NewTrack.ToXmlDocument.Save(TrackPath)
+                        End If
+                    Next
                 Next
-            Next
-        End If
+            End If
 
-        If FileTxt.Count > 0 Then
-            'next, get the files for this type of settings
-            For Each FilePath In FileTxt
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                Dim tmpList As New List(Of TrackLine)
-                Dim tmpAsync As New AsyncStreamImport
-                If FieldTxt.FieldName = 0 Then
-                    Dim tmpDirInfo As New FileInfo(FilePath)
-                    FieldTxt.FileName = tmpDirInfo.Name
-                End If
-
-                tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldTxt)
-                For Each NewTrack In tmpList
-                    Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
-                    If TrackPath IsNot Nothing Then
-                        NewTrack.ToXmlDocument.Save(TrackPath)
+            If FileTxt.Count > 0 Then
+                'next, get the files for this type of settings
+                For Each FilePath In FileTxt
+                    Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpAsync As New AsyncStreamImport
+                    If FieldTxt.FieldName = 0 Then
+                        Dim tmpDirInfo As New FileInfo(FilePath)
+                        FieldTxt.FileName = tmpDirInfo.Name
                     End If
-                Next
-            Next
-        End If
 
-        If File190.Count > 0 Then
-            'next, get the files for this type of settings
-            For Each FilePath In File190
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                Dim tmpList As New List(Of TrackLine)
-                Dim tmpAsync As New AsyncStreamImport
-                ' P190 takes only the survey year, not a column mapping.
-                tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, YearP190)
-                For Each NewTrack In tmpList
-                    Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
-                    If TrackPath IsNot Nothing Then
-                        NewTrack.ToXmlDocument.Save(TrackPath)
+                    tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldTxt)
+                    For Each NewTrack In tmpList
+                        Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
+                        If TrackPath IsNot Nothing Then
+                            NewTrack.ToXmlDocument.Save(TrackPath)
+                        End If
+                    Next
+                Next
+            End If
+
+            If File190.Count > 0 Then
+                'next, get the files for this type of settings
+                For Each FilePath In File190
+                    Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpAsync As New AsyncStreamImport
+                    ' P190 takes only the survey year, not a column mapping.
+                    tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, YearP190)
+                    For Each NewTrack In tmpList
+                        Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
+                        If TrackPath IsNot Nothing Then
+                            NewTrack.ToXmlDocument.Save(TrackPath)
+                        End If
+                    Next
+                Next
+            End If
+
+            If FileCnv.Count > 0 Then
+                'next, get the files for this type of settings
+                For Each FilePath In FileCnv
+                    Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpAsync As New AsyncStreamImport
+                    If FieldCnv.FieldName = 0 Then
+                        Dim tmpDirInfo As New FileInfo(FilePath)
+                        FieldCnv.FileName = tmpDirInfo.Name
                     End If
+                    tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldCnv)
+                    For Each NewTrack In tmpList
+                        Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
+                        If TrackPath IsNot Nothing Then
+                            NewTrack.ToXmlDocument.Save(TrackPath)
+                        End If
+                    Next
                 Next
-            Next
-        End If
+            End If
 
-        If FileCnv.Count > 0 Then
-            'next, get the files for this type of settings
-            For Each FilePath In FileCnv
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                Dim tmpList As New List(Of TrackLine)
-                Dim tmpAsync As New AsyncStreamImport
-                If FieldCnv.FieldName = 0 Then
-                    Dim tmpDirInfo As New FileInfo(FilePath)
-                    FieldCnv.FileName = tmpDirInfo.Name
-                End If
-                tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldCnv)
-                For Each NewTrack In tmpList
-                    Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
-                    If TrackPath IsNot Nothing Then
-                        NewTrack.ToXmlDocument.Save(TrackPath)
+            If FileLog.Count > 0 Then
+                'next, get the files for this type of settings
+                For Each FilePath In FileLog
+                    Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpAsync As New AsyncStreamImport
+                    If FieldLog.FieldName = 0 Then
+                        Dim tmpDirInfo As New FileInfo(FilePath)
+                        FieldLog.FileName = tmpDirInfo.Name
                     End If
-                Next
-            Next
-        End If
 
-        If FileLog.Count > 0 Then
-            'next, get the files for this type of settings
-            For Each FilePath In FileLog
-                Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                Dim tmpList As New List(Of TrackLine)
-                Dim tmpAsync As New AsyncStreamImport
-                If FieldLog.FieldName = 0 Then
-                    Dim tmpDirInfo As New FileInfo(FilePath)
-                    FieldLog.FileName = tmpDirInfo.Name
-                End If
-
-                tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldLog)
-                For Each NewTrack In tmpList
-                    Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
-                    If TrackPath IsNot Nothing Then
-                        NewTrack.ToXmlDocument.Save(TrackPath)
-                    End If
+                    tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, FieldLog)
+                    For Each NewTrack In tmpList
+                        Dim TrackPath As String = GetTrackFilePath(NewTrack.Name)
+                        If TrackPath IsNot Nothing Then
+                            NewTrack.ToXmlDocument.Save(TrackPath)
+                        End If
+                    Next
                 Next
-            Next
-        End If
-        ' Reaching here means every group was processed; only now may the user leave with Done.
+            End If
+        Catch ex As Exception
+            ' A file that does not match the settings (a text field in a number column, a
+            ' time in another format) ends the import, and the user may leave with Done.
+            MessageBox.Show("Import failed: " & ex.Message)
+        End Try
+        ' Reaching here means every group was processed or the import failed; only now may the
+        ' user leave with Done.
         pgbWork.Visibility = Visibility.Hidden
         btnDone.IsEnabled = True
     End Sub
