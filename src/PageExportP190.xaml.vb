@@ -403,7 +403,8 @@ Public Class PageExportP190
                 Dim SelectedItem As CheckBoxItem = Me.Tracks.FirstOrDefault(Function(t) t.Checked.GetValueOrDefault)
                 ' When characters are removed, the line prefix becomes the leading characters of
                 ' the first checked track (the prefix was found from the checked tracks), replacing the typed text.
-                If SelectedItem IsNot Nothing Then Arguments.HeaderInfo.LinePrefix = SelectedItem.Name.Substring(0, Arguments.NumberOfCharsToSubtractFromNames)
+                ' Ticks changed since may leave a shorter name first: it is cut as the exporter cuts it.
+                If SelectedItem IsNot Nothing Then Arguments.HeaderInfo.LinePrefix = SelectedItem.Name.Substring(0, Math.Min(Arguments.NumberOfCharsToSubtractFromNames, SelectedItem.Name.Length))
             End If
 
 
