@@ -86,9 +86,9 @@ Public Class PageExportCsv
         Dim KP As New ucFieldListItem
         Dim TrackName As New ucFieldListItem
         EventNumber.ValueField = FilesToCsv.AvailableValues.EventNumber
-        PosX.ValueField = FilesToCsv.AvailableValues.EastingX
-        PosY.ValueField = FilesToCsv.AvailableValues.NorthingY
-        KP.ValueField = FilesToCsv.AvailableValues.MetricKp
+        PosX.ValueField = FilesToCsv.AvailableValues.PosX
+        PosY.ValueField = FilesToCsv.AvailableValues.PosY
+        KP.ValueField = FilesToCsv.AvailableValues.Kp
         TrackName.ValueField = FilesToCsv.AvailableValues.TrackName
 
         SelectedFields.Add(EventNumber)
@@ -115,7 +115,7 @@ Public Class PageExportCsv
     End Sub
     Private Sub btnTime_Click(sender As Object, e As RoutedEventArgs) Handles btnTime.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.TimeStamp
+        NewColumn.ValueField = FilesToCsv.AvailableValues.Time
         SelectedFields.Add(NewColumn)
     End Sub
     Private Sub btnEventNumber_Click(sender As Object, e As RoutedEventArgs) Handles btnEventNumber.Click
@@ -126,57 +126,57 @@ Public Class PageExportCsv
 
     Private Sub btnPositionX_Click(sender As Object, e As RoutedEventArgs) Handles btnPositionX.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.EastingX
+        NewColumn.ValueField = FilesToCsv.AvailableValues.PosX
 
         SelectedFields.Add(NewColumn)
     End Sub
     Private Sub btnPositionY_Click(sender As Object, e As RoutedEventArgs) Handles btnPositionY.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.NorthingY
+        NewColumn.ValueField = FilesToCsv.AvailableValues.PosY
 
         SelectedFields.Add(NewColumn)
     End Sub
     Private Sub btnPositionZ_Click(sender As Object, e As RoutedEventArgs) Handles btnPositionZ.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.HeightZ
+        NewColumn.ValueField = FilesToCsv.AvailableValues.PosZ
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnMetricKP_Click(sender As Object, e As RoutedEventArgs) Handles btnMetricKP.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.MetricKp
+        NewColumn.ValueField = FilesToCsv.AvailableValues.Kp
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnDCC_Click(sender As Object, e As RoutedEventArgs) Handles btnDCC.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.DistanceToCableOut
+        NewColumn.ValueField = FilesToCsv.AvailableValues.Dcc
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnHeading_Click(sender As Object, e As RoutedEventArgs) Handles btnHeading.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.GsAlpha
+        NewColumn.ValueField = FilesToCsv.AvailableValues.Heading
 
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnFishOffset_Click(sender As Object, e As RoutedEventArgs) Handles btnFishOffset.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.LateralOffset
+        NewColumn.ValueField = FilesToCsv.AvailableValues.FishOffset
 
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnFishLayback_Click(sender As Object, e As RoutedEventArgs) Handles btnFishLayback.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.MetricLayback
+        NewColumn.ValueField = FilesToCsv.AvailableValues.FishLayback
         SelectedFields.Add(NewColumn)
     End Sub
 
     Private Sub btnFishHeight_Click(sender As Object, e As RoutedEventArgs) Handles btnFishHeight.Click
         Dim NewColumn As New ucFieldListItem
-        NewColumn.ValueField = FilesToCsv.AvailableValues.Height
+        NewColumn.ValueField = FilesToCsv.AvailableValues.FishHeight
         SelectedFields.Add(NewColumn)
     End Sub
 

@@ -76,7 +76,7 @@ Public Class ucFieldListItem
                 Return "Track name"
             Case AvailableValues.Time
                 Return "Time"
-            Case AvailableValues.EventNo
+            Case AvailableValues.EventNumber
                 Return "Event number"
             Case AvailableValues.PosX
                 Return "Position X"
@@ -120,7 +120,7 @@ Public Class ucFieldListItem
                 IsMetric = True
                 IsToggleVisible = Visibility.Collapsed
                 IsFormatVisible = Visibility.Visible
-            Case AvailableValues.EventNo
+            Case AvailableValues.EventNumber
                 FormatString = "0"
                 IsMetric = True
                 IsToggleVisible = Visibility.Collapsed

@@ -5,45 +5,31 @@ Imports System.Text
 Public Class FilesToCsv
     Private Shared ReadOnly InvCult As CultureInfo = CultureInfo.InvariantCulture
 
-    ''' <summary>
-    ''' The values a column can hold. The export page and the field list item name them
-    ''' differently, so each value has two names with the same number.
-    ''' </summary>
+    ''' <summary>The values a column can hold.</summary>
     Public Enum AvailableValues
         ''' <summary>The track's name.</summary>
         TrackName
         ''' <summary>The fix time, formatted by a date pattern.</summary>
-        TimeStamp
+        Time
         EventNumber
         ''' <summary>Grid easting (Position X).</summary>
-        EastingX
+        PosX
         ''' <summary>Grid northing (Position Y).</summary>
-        NorthingY
+        PosY
         ''' <summary>Elevation (Position Z).</summary>
-        HeightZ
+        PosZ
         ''' <summary>KP: metres when IsMetric, else kilometres.</summary>
-        MetricKp
+        Kp
         ''' <summary>DCC, the distance across the route.</summary>
-        DistanceToCableOut
+        Dcc
         ''' <summary>Heading in degrees.</summary>
-        GsAlpha
+        Heading
         ''' <summary>Towed fish offset across the track.</summary>
-        LateralOffset
+        FishOffset
         ''' <summary>Towed fish layback.</summary>
-        MetricLayback
+        FishLayback
         ''' <summary>Towed fish height.</summary>
-        Height
-        Time = TimeStamp
-        EventNo = EventNumber
-        PosX = EastingX
-        PosY = NorthingY
-        PosZ = HeightZ
-        Kp = MetricKp
-        Dcc = DistanceToCableOut
-        Heading = GsAlpha
-        FishOffset = LateralOffset
-        FishLayback = MetricLayback
-        FishHeight = Height
+        FishHeight
     End Enum
 
     ''' <summary>One column: its value, its .NET format and, for KP, the unit.</summary>
@@ -85,16 +71,16 @@ Public Class FilesToCsv
     Private Shared Function Caption(f As FormattedField) As String
         Select Case f.Value
             Case AvailableValues.TrackName : Return "Track name"
-            Case AvailableValues.TimeStamp : Return "Time"
+            Case AvailableValues.Time : Return "Time"
             Case AvailableValues.EventNumber : Return "Event number"
-            Case AvailableValues.EastingX : Return "Position X"
-            Case AvailableValues.NorthingY : Return "Position Y"
-            Case AvailableValues.HeightZ : Return "Position Z"
-            Case AvailableValues.MetricKp : Return If(f.IsMetric, "KP (m)", "KP (km)")
-            Case AvailableValues.DistanceToCableOut : Return "DCC"
-            Case AvailableValues.GsAlpha : Return "Heading"
-            Case AvailableValues.LateralOffset : Return "Fish offset"
-            Case AvailableValues.MetricLayback : Return "Fish layback"
+            Case AvailableValues.PosX : Return "Position X"
+            Case AvailableValues.PosY : Return "Position Y"
+            Case AvailableValues.PosZ : Return "Position Z"
+            Case AvailableValues.Kp : Return If(f.IsMetric, "KP (m)", "KP (km)")
+            Case AvailableValues.Dcc : Return "DCC"
+            Case AvailableValues.Heading : Return "Heading"
+            Case AvailableValues.FishOffset : Return "Fish offset"
+            Case AvailableValues.FishLayback : Return "Fish layback"
             Case Else : Return "Fish height"
         End Select
     End Function
@@ -103,16 +89,16 @@ Public Class FilesToCsv
         Dim number As Double
         Select Case f.Value
             Case AvailableValues.TrackName : Return track.Name
-            Case AvailableValues.TimeStamp : Return p.Time.ToString(f.FormatString, InvCult)
+            Case AvailableValues.Time : Return p.Time.ToString(f.FormatString, InvCult)
             Case AvailableValues.EventNumber : number = p.EventNumber
-            Case AvailableValues.EastingX : number = p.Position.X
-            Case AvailableValues.NorthingY : number = p.Position.Y
-            Case AvailableValues.HeightZ : number = p.Position.Z
-            Case AvailableValues.MetricKp : number = If(f.IsMetric, p.MetricKP, p.MetricKP / 1000)
-            Case AvailableValues.DistanceToCableOut : number = p.DCC
-            Case AvailableValues.GsAlpha : number = p.Heading
-            Case AvailableValues.LateralOffset : number = p.FishOffset
-            Case AvailableValues.MetricLayback : number = p.FishLayback
+            Case AvailableValues.PosX : number = p.Position.X
+            Case AvailableValues.PosY : number = p.Position.Y
+            Case AvailableValues.PosZ : number = p.Position.Z
+            Case AvailableValues.Kp : number = If(f.IsMetric, p.MetricKP, p.MetricKP / 1000)
+            Case AvailableValues.Dcc : number = p.DCC
+            Case AvailableValues.Heading : number = p.Heading
+            Case AvailableValues.FishOffset : number = p.FishOffset
+            Case AvailableValues.FishLayback : number = p.FishLayback
             Case Else : number = p.FishHeight
         End Select
         Return number.ToString(f.FormatString, InvCult)

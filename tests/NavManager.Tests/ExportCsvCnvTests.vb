@@ -33,7 +33,7 @@ Public Class ExportCsvCnvTests
                 Track("L1", Fix(0, 1, 1.005, 2, 0, 0), Fix(1, 2, 3, 4, 0, 10))},
             .Fields = New List(Of FilesToCsv.FormattedField) From {
                 Field(AV.EventNumber, "0"), Field(AV.Time, "yyyyMMdd-HHmmss"), Field(AV.Kp, "0.000", False),
-                Field(AV.EastingX, "0.0"), Field(AV.TrackName, "0.00"), Field(AV.MetricKp, "0.0")}}
+                Field(AV.PosX, "0.0"), Field(AV.TrackName, "0.00"), Field(AV.Kp, "0.0")}}
         Dim csv As String = New FilesToCsv().GetCsvDocumentsAsync(args).Result
         Assert.Equal(
             "Event number;Time;KP (km);Position X;Track name;KP (m)" & vbCrLf &
@@ -44,7 +44,7 @@ Public Class ExportCsvCnvTests
 
     <Theory>
     <InlineData(AV.Time, "19700101")>
-    <InlineData(AV.EventNo, "7")>
+    <InlineData(AV.EventNumber, "7")>
     <InlineData(AV.PosX, "10")>
     <InlineData(AV.PosY, "20")>
     <InlineData(AV.PosZ, "-3")>
