@@ -156,9 +156,8 @@ Public Class PageExportP190
 
     Private Sub cbxCoordinateLocation_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cbxCoordinateLocation.SelectionChanged
         Me.HeaderInfo.CoordinateLocation.SelectedIdentity = Me.cbxCoordinateLocation.SelectedIndex
-        ' Index 8 is Other, the ninth item added in New; only that choice allows a free-text
-        ' description.
-        If Me.cbxCoordinateLocation.SelectedIndex = 8 Then
+        ' Only Other, the last item added in New, allows a free-text description.
+        If Me.cbxCoordinateLocation.SelectedIndex = NavManagerCommons.P190PointIdentity.PointID.Other Then
             Me.txtCoordinateLocation.IsEnabled = True
         Else
             Me.txtCoordinateLocation.IsEnabled = False
@@ -356,8 +355,8 @@ Public Class PageExportP190
         End If
         Me.cbxCoordinateLocation.IsEnabled = True
         Me.cbxVerticalDatum.IsEnabled = True
-        ' As in cbxCoordinateLocation_SelectionChanged, only Other (index 8) takes a description.
-        Me.txtCoordinateLocation.IsEnabled = (Me.cbxCoordinateLocation.SelectedIndex = 8)
+        ' As in cbxCoordinateLocation_SelectionChanged, only Other takes a description.
+        Me.txtCoordinateLocation.IsEnabled = (Me.cbxCoordinateLocation.SelectedIndex = NavManagerCommons.P190PointIdentity.PointID.Other)
         Me.txtDepthPosition.IsEnabled = True
         Me.txtLinePrefix.IsEnabled = True
         Me.pgbExport.Visibility = System.Windows.Visibility.Collapsed

@@ -111,9 +111,8 @@ Public Class ucProjections
 
 		Me.LatLonFormat = Formattings.DmsFormat.Dms
 		Me.LatLonSign = Formattings.DmsSign.DegreeSign
-		' Index 2 is RotationUnits.Seconds, which matches the "[sec]" labels of the rotation
-		' boxes.
-		Me.SelRotUnit = 2
+		' Seconds matches the "[sec]" labels of the rotation boxes.
+		Me.SelRotUnit = RotationUnits.Seconds
 		' This is arcseconds per radian (180 / pi * 3600). Rotations are stored in radians and
 		' multiplied by this value only for display. For example, a stored 4.8481e-6 rad shows as
 		' 1.0.
