@@ -88,14 +88,10 @@ Public Class NetDxfViewModel
     internalDxf.DrawingVariables.AUnits = netDxf.Units.AngleUnitType.DecimalDegrees
     Dim cLineX As New netDxf.Entities.Line
     Dim cLineY As New netDxf.Entities.Line
-    Dim pX1 As New Point3D
-    Dim pX2 As New Point3D
-    Dim pY1 As New Point3D
-    Dim pY2 As New Point3D
-    pX1 = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(45))
-    pX2 = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(-135))
-    pY1 = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(-45))
-    pY2 = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(135))
+    Dim pX1 As Point3D = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(45))
+    Dim pX2 As Point3D = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(-135))
+    Dim pY1 As Point3D = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(-45))
+    Dim pY2 As Point3D = ValrelioMathLib.Geometry.RangeBearing(New Point3D(0, 0, 0), 1, Angles.DegRad(135))
     cLineX.Color = New AciColor(Colors.Blue.R, Colors.Blue.G, Colors.Blue.B)
     cLineX.StartPoint = New Vector3(pX1.X, pX1.Y, pX1.Z)
     cLineX.EndPoint = New Vector3(pX2.X, pX2.Y, pX2.Z)
@@ -128,10 +124,9 @@ Public Class NetDxfViewModel
     Using dc As DrawingContext = dv.RenderOpen()
       ' The background is drawn first so every entity paints over it.
       dc.DrawRectangle(New SolidColorBrush(BackgroundColor), Nothing, New Rect(0, 0, ControlWidth, ControlHeight))
-      Dim col As New SolidColorBrush
+      Dim col As SolidColorBrush
       For Each cSolid As netDxf.Entities.Solid In internalDxf.Solids
         If cSolid.Layer.IsVisible Then
-          col = New SolidColorBrush
           col = AciColorToSolidColorBrush(cSolid.Color)
           Dim lineSegCol As New List(Of LineSegment)
           lineSegCol.Add(New LineSegment(DataToScreen(cSolid.SecondVertex), True))
@@ -152,7 +147,6 @@ Public Class NetDxfViewModel
         If cLine.Layer.IsVisible Then
           ' Lines no longer than one pixel on screen are skipped.
           If ValrelioMathLib.Geometry.Distance2D(cLine.StartPoint.X, cLine.StartPoint.Y, cLine.EndPoint.X, cLine.EndPoint.Y) / ScreenScale > 1 Then
-            col = New SolidColorBrush
             col = AciColorToSolidColorBrush(cLine.Color)
             dc.DrawLine(New Pen(col, 1), DataToScreen(cLine.StartPoint), DataToScreen(cLine.EndPoint))
           End If
@@ -160,7 +154,6 @@ Public Class NetDxfViewModel
       Next
       For Each cPolyline As netDxf.Entities.Polyline In internalDxf.Polylines
         If cPolyline.Layer.IsVisible Then
-          col = New SolidColorBrush
           col = AciColorToSolidColorBrush(cPolyline.Color)
           For i As Integer = 0 To cPolyline.Vertexes.Count - 2
             dc.DrawLine(New Pen(col, 1), DataToScreen(cPolyline.Vertexes(i).Position), DataToScreen(cPolyline.Vertexes(i + 1).Position))
@@ -170,7 +163,6 @@ Public Class NetDxfViewModel
       For Each cCircle As netDxf.Entities.Circle In internalDxf.Circles
         If cCircle.Layer.IsVisible Then
           If cCircle.Radius / ScreenScale > 1 Then
-            col = New SolidColorBrush
             col = AciColorToSolidColorBrush(cCircle.Color)
             dc.DrawEllipse(Nothing, New Pen(col, 1), DataToScreen(cCircle.Center), cCircle.Radius / ScreenScale, cCircle.Radius / ScreenScale)
           End If
@@ -180,7 +172,6 @@ Public Class NetDxfViewModel
         If cEllipse.Layer.IsVisible Then
           ' The axis is a full length, so more than 2 pixels means a half-axis above one pixel.
           If Math.Max(cEllipse.MajorAxis, cEllipse.MinorAxis) / ScreenScale > 2 Then
-            col = New SolidColorBrush
             col = AciColorToSolidColorBrush(cEllipse.Color)
             ' The angle reaches RotateTransform as the negated DXF rotation because the flipped Y
             ' axis turns counter-clockwise data angles clockwise on screen.
@@ -197,8 +188,7 @@ Public Class NetDxfViewModel
           ' Text under 3 pixels tall is skipped.
           If cText.Height / ScreenScale > 3 Then
             Dim typeFace As New Typeface(cText.Style.FontFamilyName)
-            Dim fcol As New SolidColorBrush
-            fcol = AciColorToSolidColorBrush(cText.Color)
+            Dim fcol As SolidColorBrush = AciColorToSolidColorBrush(cText.Color)
             ' Font size is the DXF height converted to pixels.
             Dim ftext As New FormattedText(cText.Value, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, typeFace, cText.Height / ScreenScale, fcol)
             ' This geometry is built at the origin only to measure ink bounds for the alignment
@@ -446,7 +436,7 @@ Public Class NetDxfViewModel
     DrawData()
   End Sub
   Private Function AciColorToSolidColorBrush(ByVal value As AciColor) As SolidColorBrush
-    Dim retBrush As New SolidColorBrush
+    Dim retBrush As SolidColorBrush
     ' The default colour is drawn white on a black background and black on any other, so it stays
     ' visible.
     If value.Equals(netDxf.AciColor.Default) Then

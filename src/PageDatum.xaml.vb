@@ -65,8 +65,7 @@ Public Class PageDatum
 
         'manages results
         If openDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Dim newxml As New System.Xml.Linq.XDocument
-            newxml = FileFunctions.GetXDocumentFromFileName(openDialog.FileName)
+            Dim newxml As System.Xml.Linq.XDocument = FileFunctions.GetXDocumentFromFileName(openDialog.FileName)
             Try
                 SelectedCRS = ValrelioDatum.Projections.FromXml(newxml.Root)
             Catch ex As Exception

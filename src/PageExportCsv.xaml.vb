@@ -183,11 +183,10 @@ Public Class PageExportCsv
     Private Sub btnDeleteItem_Click(sender As Object, e As RoutedEventArgs) Handles btnDeleteItem.Click
         'Make sure at least one item is selected
         If lbxSelectedFields.SelectedItems.Count > 0 Then
-            Dim NewList As New ObservableCollection(Of ucFieldListItem)
             Dim ListToDelete As New ObservableCollection(Of ucFieldListItem)
             ' NewList refers to the same collection the list box is bound to, so each Remove
             ' updates the view at once.
-            NewList = SelectedFields
+            Dim NewList As ObservableCollection(Of ucFieldListItem) = SelectedFields
             ' The selection is copied first because removing items from the collection changes
             ' SelectedItems, and changing it while enumerating would fail.
             For Each item In lbxSelectedFields.SelectedItems
@@ -202,10 +201,9 @@ Public Class PageExportCsv
 
     Private Sub btnMoveUpItem_Click(sender As Object, e As RoutedEventArgs) Handles btnMoveUpItem.Click
         If lbxSelectedFields.SelectedItems.Count > 0 Then
-            Dim UpdatedList As New ObservableCollection(Of ucFieldListItem)
             ' UpdatedList is the bound collection itself, so the swap is seen through its change
             ' notifications.
-            UpdatedList = SelectedFields
+            Dim UpdatedList As ObservableCollection(Of ucFieldListItem) = SelectedFields
             ' With extended selection, SelectedIndex is the first selected item, and only that one
             ' moves. For example, index 2 swaps with index 1 and the selection follows to 1. Index
             ' 0 stays put.
@@ -222,8 +220,7 @@ Public Class PageExportCsv
 
     Private Sub btnMoveDownItem_Click(sender As Object, e As RoutedEventArgs) Handles btnMoveDownItem.Click
         If lbxSelectedFields.SelectedItems.Count > 0 Then
-            Dim UpdatedList As New ObservableCollection(Of ucFieldListItem)
-            UpdatedList = SelectedFields
+            Dim UpdatedList As ObservableCollection(Of ucFieldListItem) = SelectedFields
             Dim SelIndex As Integer = lbxSelectedFields.SelectedIndex
             ' The last item (index Count - 1) has nothing below it, so it stays put.
             If SelIndex < SelectedFields.Count - 1 Then

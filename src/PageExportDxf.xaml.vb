@@ -215,8 +215,7 @@ Public Class PageExportDxf
                         arg.RouteFiles.Add(FileFunctions.GetXDocumentFromFileName(RefProj.RouteFolder + "\" + rte.Name + ".xrte"))
                     End If
                 Next
-                Dim docu As New netDxf.DxfDocument
-                docu = Await exprt.GetDxfDocumentAsync(arg)
+                Dim docu As netDxf.DxfDocument = Await exprt.GetDxfDocumentAsync(arg)
                 ' The await resumes on the UI thread, so the file is saved and the controls are
                 ' enabled again on that thread.
                 docu.Save(ExportFilePath)

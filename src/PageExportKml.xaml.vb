@@ -173,8 +173,7 @@ Public Class PageExportKml
 
     Private Async Sub btnExport_Click(sender As Object, e As RoutedEventArgs) Handles btnExport.Click
         Dim diag As New System.Windows.Forms.SaveFileDialog
-        Dim ff As String
-        ff = "Google Earth KML (*.kml)|*.kml"
+        Dim ff As String = "Google Earth KML (*.kml)|*.kml"
         diag.CheckPathExists = True
         diag.DereferenceLinks = True
         diag.Filter = ff
@@ -222,8 +221,7 @@ Public Class PageExportKml
                 End If
             Next
 
-            Dim x As New Xml.Linq.XDocument
-            x = Await k.GetKmlDocumentAsync(arg)
+            Dim x As Xml.Linq.XDocument = Await k.GetKmlDocumentAsync(arg)
             x.Save(fn)
         Catch ex As Exception
             ' A file that cannot be read or saved ends the export; the controls come back either

@@ -69,28 +69,28 @@ Public Class PageExportP190
         Next
 
         'Add the point location possibilities to the available locations
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.Antenna).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Location).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Ramp).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Stern).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.ReceivingVessel_Location).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.MarineMammel).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.SonicAnomaly).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.FishingGear).ToString)
-        Me.cbxCoordinateLocation.Items.Add((NavManagerCommons.P190PointIdentity.PointID.Other).ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.Antenna.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Location.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Ramp.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.DeploymentVessel_Stern.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.ReceivingVessel_Location.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.MarineMammel.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.SonicAnomaly.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.FishingGear.ToString)
+        Me.cbxCoordinateLocation.Items.Add(NavManagerCommons.P190PointIdentity.PointID.Other.ToString)
 
         'Add vertical reference locations
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Undefined).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.UnknownDepth).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Water_surface_level).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Vessel_Waterline).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.SeaLoorByReadingOrRealTimeMeasurement).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Soundings_from_unknown_sounding_device).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Soundings_from_known_depth_estimates).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Seafloor_digital_terrain_model).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Geoidal_separation).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Mean_lower_low_water).ToString)
-        Me.cbxVerticalDatum.Items.Add((NavManagerCommons.P190VerticalDatums.VerticalDatums.Mean_high_water).ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Undefined.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.UnknownDepth.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Water_surface_level.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Vessel_Waterline.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.SeaLoorByReadingOrRealTimeMeasurement.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Soundings_from_unknown_sounding_device.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Soundings_from_known_depth_estimates.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Seafloor_digital_terrain_model.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Geoidal_separation.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Mean_lower_low_water.ToString)
+        Me.cbxVerticalDatum.Items.Add(NavManagerCommons.P190VerticalDatums.VerticalDatums.Mean_high_water.ToString)
 
         'Initialize the export line prefix character count
         Me.PrefixCharCount = 0

@@ -23,7 +23,7 @@ Public Class PageHelpAbout
         DependencyProperty.Register("AppVersion", GetType(DllInfos), GetType(PageHelpAbout), New PropertyMetadata(Nothing))
     Public Property AppVersion As DllInfos
         Get
-            Return (GetValue(AppVersionProperty))
+            Return GetValue(AppVersionProperty)
         End Get
         Set(value As DllInfos)
             SetValue(AppVersionProperty, value)
@@ -34,7 +34,7 @@ Public Class PageHelpAbout
         DependencyProperty.Register("AppDescription", GetType(String), GetType(PageHelpAbout), New PropertyMetadata(Nothing))
     Public Property AppDescription As String
         Get
-            Return (GetValue(AppDescriptionProperty))
+            Return GetValue(AppDescriptionProperty)
         End Get
         Set(value As String)
             SetValue(AppDescriptionProperty, value)
@@ -45,7 +45,7 @@ Public Class PageHelpAbout
             DependencyProperty.Register("DllDependecies", GetType(Collections.ObjectModel.ObservableCollection(Of DllInfos)), GetType(PageExportCsv), New PropertyMetadata(Nothing))
     Public Property DllDependecies As Collections.ObjectModel.ObservableCollection(Of DllInfos)
         Get
-            Return (GetValue(DllDependeciesProperty))
+            Return GetValue(DllDependeciesProperty)
         End Get
         Set(value As Collections.ObjectModel.ObservableCollection(Of DllInfos))
             SetValue(DllDependeciesProperty, value)

@@ -263,8 +263,6 @@ Public Class PageImportAscii
     ''' values of the shared controls.
     ''' </summary>
     Private Sub UpdateUI()
-        Dim CurrencyInfo As CultureInfo = CultureInfo.InvariantCulture
-
         'update active/inactive lists
         btnCsvFiles.SetResourceReference(Button.StyleProperty, If(FileCsv.Count > 0, "SettingSectionButtons", "SettingSectionDisableButtons"))
         btnTxtFiles.SetResourceReference(Button.StyleProperty, If(FileTxt.Count > 0, "SettingSectionButtons", "SettingSectionDisableButtons"))
@@ -483,8 +481,6 @@ Public Class PageImportAscii
     ''' settings.
     ''' </summary>
     Private Sub GetUI()
-        Dim CurrencyInfo As CultureInfo = CultureInfo.InvariantCulture
-
         'Select scenario according to the selected Tab
         Select Case ActivePage
             Case PanelActive.Csv
@@ -561,7 +557,7 @@ Public Class PageImportAscii
 
             Case PanelActive.P190
                 'set year
-                YearP190 = Parsers.IntegerParseOrDefault(tbxYear.Text, CurrencyInfo, YearP190)
+                YearP190 = Parsers.IntegerParseOrDefault(tbxYear.Text, InvCult, YearP190)
                 Is190Setted = True
         End Select
         ' Reloads the controls from the stored settings, which also refreshes the OK/Set
@@ -625,9 +621,7 @@ Public Class PageImportAscii
             End If
             If cbxTime1.SelectedIndex > 0 Then
                 If cbxTime2.SelectedIndex > 0 Then
-                    Timestring = dataPreview.ToString
-                    Dim RowOne As New DataGridRow
-                    RowOne = dataPreview.ItemContainerGenerator.ContainerFromIndex(0)
+                    Dim RowOne As DataGridRow = dataPreview.ItemContainerGenerator.ContainerFromIndex(0)
                     Dim DataItem As DataRowView = RowOne.Item
                     ' Subtracts 1 to turn the combo index into the zero-based grid column.
                     Timestring = DataItem(cbxTime1.SelectedIndex - 1).ToString
@@ -635,8 +629,7 @@ Public Class PageImportAscii
                     ' contain that space, as in the LOG default "dd/MM/yyyy HH:mm:ss".
                     Timestring += " " & DataItem(cbxTime2.SelectedIndex - 1).ToString
                 Else
-                    Dim RowOne As New DataGridRow
-                    RowOne = dataPreview.ItemContainerGenerator.ContainerFromIndex(0)
+                    Dim RowOne As DataGridRow = dataPreview.ItemContainerGenerator.ContainerFromIndex(0)
                     Dim DataItem As DataRowView = RowOne.Item
                     Timestring = DataItem(cbxTime1.SelectedIndex - 1).ToString
                 End If
@@ -652,13 +645,12 @@ Public Class PageImportAscii
     ''' yellow otherwise.
     ''' </summary>
     Private Sub btnCheckFormat_Click(sender As Object, e As RoutedEventArgs) Handles btnCheckFormat.Click
-        Dim CurrencyInfo As CultureInfo = CultureInfo.InvariantCulture
         Dim curDate As Date
 
         ' "unix" is matched case-insensitively and reads the sample as POSIX seconds.
         If tbxFormatString.Text.ToLower = "unix" Then
             Dim PosixDouble As Double
-            If Double.TryParse(tbkSampleString.Text, NumberStyles.Float, CurrencyInfo, PosixDouble) Then
+            If Double.TryParse(tbkSampleString.Text, NumberStyles.Float, InvCult, PosixDouble) Then
                 curDate = Formattings.ParsePosixTime(PosixDouble)
             Else
                 curDate = Nothing
@@ -679,7 +671,7 @@ Public Class PageImportAscii
                 btnCheckFormat.Background = Media.Brushes.LightYellow
             End If
 
-        ElseIf Date.TryParseExact(tbkSampleString.Text, tbxFormatString.Text, CurrencyInfo, DateTimeStyles.None, curDate) Then
+        ElseIf Date.TryParseExact(tbkSampleString.Text, tbxFormatString.Text, InvCult, DateTimeStyles.None, curDate) Then
             btnCheckFormat.Background = Media.Brushes.LightGreen
         Else
             btnCheckFormat.Background = Media.Brushes.LightYellow
@@ -994,7 +986,7 @@ Public Class PageImportAscii
                 'next, get the files for this type of settings
                 For Each FilePath In FileCsv
                     Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpList As List(Of TrackLine)
                     Dim tmpAsync As New AsyncStreamImport
                     ' Without a name column, the file name is passed on instead. The same settings
                     ' object serves every file of the group, so FileName is overwritten on each pass.
@@ -1017,7 +1009,7 @@ Public Class PageImportAscii
                 'next, get the files for this type of settings
                 For Each FilePath In FileTxt
                     Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpList As List(Of TrackLine)
                     Dim tmpAsync As New AsyncStreamImport
                     If FieldTxt.FieldName = 0 Then
                         Dim tmpDirInfo As New FileInfo(FilePath)
@@ -1038,7 +1030,7 @@ Public Class PageImportAscii
                 'next, get the files for this type of settings
                 For Each FilePath In File190
                     Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpList As List(Of TrackLine)
                     Dim tmpAsync As New AsyncStreamImport
                     ' P190 takes only the survey year, not a column mapping.
                     tmpList = Await tmpAsync.GetTrackDocumentAsync(tmpStream, YearP190)
@@ -1055,7 +1047,7 @@ Public Class PageImportAscii
                 'next, get the files for this type of settings
                 For Each FilePath In FileCnv
                     Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpList As List(Of TrackLine)
                     Dim tmpAsync As New AsyncStreamImport
                     If FieldCnv.FieldName = 0 Then
                         Dim tmpDirInfo As New FileInfo(FilePath)
@@ -1075,7 +1067,7 @@ Public Class PageImportAscii
                 'next, get the files for this type of settings
                 For Each FilePath In FileLog
                     Dim tmpStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-                    Dim tmpList As New List(Of TrackLine)
+                    Dim tmpList As List(Of TrackLine)
                     Dim tmpAsync As New AsyncStreamImport
                     If FieldLog.FieldName = 0 Then
                         Dim tmpDirInfo As New FileInfo(FilePath)

@@ -223,9 +223,7 @@ Partial Public Class PageP190Header : Inherits Page
 
         If OpenFileDlg.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 
-            Dim InputXml As New XDocument
-
-            InputXml = FileFunctions.GetXDocumentFromFileName(OpenFileDlg.FileName)
+            Dim InputXml As XDocument = FileFunctions.GetXDocumentFromFileName(OpenFileDlg.FileName)
 
             ' If the file cannot be turned into a header, HeaderInfo keeps its previous value and
             ' the General tab is simply redrawn from it.

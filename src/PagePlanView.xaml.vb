@@ -189,7 +189,6 @@ Public Class PagePlanView
     ''' <param name="e"></param>
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xnavEditItem_Click(sender As Object, e As RoutedEventArgs)
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
         ' Only shows the selected name.
         MessageBox.Show(CType(e.Source, MenuItem).DataContext.ToString)
     End Sub
@@ -202,10 +201,9 @@ Public Class PagePlanView
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xnavDeleteItem_Click(sender As Object, e As RoutedEventArgs)
         Dim SafeHandle As New FileFunctions.SafeNativeMethods()
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
         ' The context menu's DataContext is bound to the list's SelectedItem, so it carries the
         ' selected file name.
-        RefMenuItem = e.Source
+        Dim RefMenuItem As System.Windows.Controls.MenuItem = e.Source
 
         ' List items are names without extension; the extension is added below.
         Dim FileName As String = RefMenuItem.DataContext.ToString
@@ -229,8 +227,7 @@ Public Class PagePlanView
     ''' <param name="e"></param>
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xrteEditItem_Click(sender As Object, e As RoutedEventArgs)
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
-        RefMenuItem = e.Source
+        Dim RefMenuItem As System.Windows.Controls.MenuItem = e.Source
 
         ' The route path is the route folder plus the listed name plus ".xrte".
         Dim PageNew As New PageRouteEdit(RefWindow, System.IO.Path.Combine(RefProj.RouteFolder, RefMenuItem.DataContext.ToString & ".xrte"))
@@ -245,8 +242,7 @@ Public Class PagePlanView
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xrteDeleteItem_Click(sender As Object, e As RoutedEventArgs)
         Dim SafeHandle As New FileFunctions.SafeNativeMethods()
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
-        RefMenuItem = e.Source
+        Dim RefMenuItem As System.Windows.Controls.MenuItem = e.Source
 
         Dim FileName As String = RefMenuItem.DataContext.ToString
 
@@ -265,7 +261,6 @@ Public Class PagePlanView
     ''' <param name="e"></param>
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xdtmEditItem_Click(sender As Object, e As RoutedEventArgs)
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
         MessageBox.Show(CType(e.Source, MenuItem).DataContext.ToString)
     End Sub
 
@@ -277,8 +272,7 @@ Public Class PagePlanView
     ''' <remarks>e.source is of type System.Windows.Controls.MenuItem</remarks>
     Private Sub xdtmDeleteItem_Click(sender As Object, e As RoutedEventArgs)
         Dim SafeHandle As New FileFunctions.SafeNativeMethods()
-        Dim RefMenuItem As System.Windows.Controls.MenuItem = New MenuItem()
-        RefMenuItem = e.Source
+        Dim RefMenuItem As System.Windows.Controls.MenuItem = e.Source
 
         Dim FileName As String = RefMenuItem.DataContext.ToString
 

@@ -129,7 +129,7 @@ Public Class PageRouteEdit
                     ' Info03b carries the segment index on segment rows and the point index on
                     ' point rows, so IdToChange refers to a different list depending on the row
                     ' kind.
-                    tmp.Info03b = CStr((i - 1))
+                    tmp.Info03b = CStr(i - 1)
 
                     tmp2 = New RouteListEntry
                     tmp2.Info01Title = "Point:"
@@ -366,7 +366,7 @@ Public Class PageRouteEdit
             btnAddPoint.IsEnabled = True
             btnApplyPoint.IsEnabled = False
             ' Deleting is offered only for point rows.
-            btnDelPoint.IsEnabled = If(ce.Info01Title = "Point:", True, False)
+            btnDelPoint.IsEnabled = (ce.Info01Title = "Point:")
             btnEditPoint.IsEnabled = True
 
             grdValues.Visibility = System.Windows.Visibility.Collapsed

@@ -69,38 +69,33 @@ Public Class ucProjections
 		IsEventEnabled = False
 
 		Dim EllDb As New ValrelioDatum.EpsgEllipsoids()
-		Dim ProjList As New List(Of String)
 		' Each list is added in order because the code maps SelectedIndex straight to an enum
 		' value or to a KnownEllipsoids entry. The projection list must follow Projections.Method,
 		' and the datum list must follow Transformations.Methods.
-		ProjList = ValrelioDatum.Projections.GetAvailableProjections()
+		Dim ProjList As List(Of String) = ValrelioDatum.Projections.GetAvailableProjections()
 		For i = 0 To ProjList.Count - 1
 			Me.cbxProjMethod.Items.Add(ProjList(i))
 		Next
 
-		Dim CurrentEll As List(Of String) = New List(Of String)
 		' UpdateUI and UpdateProjection index EllDb.KnownEllipsoids with this combo box's
 		' SelectedIndex, so GetAllNames must return names in the same order as KnownEllipsoids.
-		CurrentEll = EllDb.GetAllNames()
+		Dim CurrentEll As List(Of String) = EllDb.GetAllNames()
 		For i = 0 To CurrentEll.Count - 1
 			Me.cbxEllFullName.Items.Add(CurrentEll(i))
 		Next
 
-		Dim CurrentDatum As List(Of String) = New List(Of String)
 		Dim CurrentDatumParams As Transformations = New TransfGeocentric3p()
-		CurrentDatum = CurrentDatumParams.GetAllMethodNames()
+		Dim CurrentDatum As List(Of String) = CurrentDatumParams.GetAllMethodNames()
 		For i = 0 To CurrentDatum.Count - 1
 			Me.cbxDatumMethod.Items.Add(CurrentDatum(i))
 		Next
 
-		Dim DmsFormats As List(Of String) = New List(Of String)
-		DmsFormats = Formattings.ListDmsFormats()
+		Dim DmsFormats As List(Of String) = Formattings.ListDmsFormats()
 		For i = 0 To DmsFormats.Count - 1
 			Me.cbxLatLonFormat.Items.Add(DmsFormats(i))
 		Next
 
-		Dim DmsSigns As List(Of String) = New List(Of String)
-		DmsSigns = Formattings.ListDmsSigns()
+		Dim DmsSigns As List(Of String) = Formattings.ListDmsSigns()
 		For i = 0 To DmsSigns.Count - 1
 			Me.cbxLatLonSign.Items.Add(DmsSigns(i))
 		Next
@@ -196,8 +191,6 @@ Public Class ucProjections
 		' the method: its names, types and count. Rows past that count are collapsed.
 		Dim SampleProj = Projections.FromParams(NewMethod, New Ellipsoid(), "temp", "temp", ProjParams)
 		Dim Params = SampleProj.GetParams()
-
-		Dim ParamCount As Integer = Params.Count
 
 		If Not Params Is Nothing Then
 
