@@ -743,7 +743,7 @@ Class MainWindow
 
 #Region "Setting"
 
-    Private Sub menuSetNav_Click(sender As Object, e As RoutedEventArgs) Handles btnSetPlotStyle.Click
+    Private Sub btnSetPlotStyle_Click(sender As Object, e As RoutedEventArgs) Handles btnSetPlotStyle.Click
         Me.CollapseAllMenus()
         Dim nextPage As New PagePlotStyle(Me)
         Me.ViewFrame.Navigate(nextPage)

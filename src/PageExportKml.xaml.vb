@@ -60,7 +60,7 @@ Public Class PageExportKml
         Routes = New ObservableCollection(Of CheckBoxItem)
     End Sub
 
-    Private Sub PageExportDxf_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageExportKml_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' The ListBox ItemsSource bindings to Tracks and Routes resolve against this page.
         DataContext = Me
         UpdateUI()

@@ -90,7 +90,7 @@ Public Class PageImportAscii
     ''' Fills the predefined settings, shows the first panel and builds the preview and the work
     ''' list.
     ''' </summary>
-    Private Sub PagePlotStyle_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageImportAscii_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         IsLoading = True
         ActivePage = PanelActive.Csv
         ' CNV and LOG are sampled before CSV because each GetSampleString call replaces
@@ -612,7 +612,7 @@ Public Class PageImportAscii
     ''' Shows the time text from the first preview row for the chosen time columns. Any change of a
     ''' time column marks the format as unchecked again.
     ''' </summary>
-    Private Sub btnTimeFormat_Click(sender As Object, e As RoutedEventArgs) Handles cbxTime1.SelectionChanged, cbxTime2.SelectionChanged
+    Private Sub cbxTime_SelectionChanged(sender As Object, e As RoutedEventArgs) Handles cbxTime1.SelectionChanged, cbxTime2.SelectionChanged
         Dim Timestring As String
         ' Selection changes raised before the page has loaded are ignored.
         If Me.IsLoaded Then

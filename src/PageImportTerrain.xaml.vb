@@ -33,7 +33,7 @@ Public Class PageImportTerrain
         WorkProgress = New ObservableCollection(Of WorkListItem)
     End Sub
 
-    Private Sub PageImportRoute_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageImportTerrain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         PopulateWorkList()
         WorkListBox.ItemsSource = WorkProgress
         DataContext = Me

@@ -74,7 +74,7 @@ Partial Public Class PageP190Header : Inherits Page
     ''' Loaded can run again when the page is shown again. ChangeTab(ActiveTab) then stores and
     ''' reloads whichever tab was last active.
     ''' </summary>
-    Private Sub PageDatum_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageP190Header_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
         Me.DataContext = HeaderInfo
         EventDisabled = False

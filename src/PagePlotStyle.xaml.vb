@@ -308,7 +308,7 @@ Public Class PagePlotStyle
 
 #Region "Buttons and Boxes"
 
-    Private Sub btnLoadSettings_Click(sender As Object, e As RoutedEventArgs) Handles btnOpenSettings.Click
+    Private Sub btnOpenSettings_Click(sender As Object, e As RoutedEventArgs) Handles btnOpenSettings.Click
 
         Dim OFD As New System.Windows.Forms.OpenFileDialog
 

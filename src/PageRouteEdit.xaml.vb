@@ -63,7 +63,7 @@ Public Class PageRouteEdit
         RouteDefinitionPoints = rte.GetMasterPoints()
         RouteDefinitionSegments = rte.GetMasterSegments()
     End Sub
-    Private Sub PageDatum_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageRouteEdit_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         RouteList = UpdatedRouteList()
         lstRoute.ItemsSource = RouteList
 

@@ -32,7 +32,7 @@ Public Class PageUpdateRoute
         WorkProgress = New ObservableCollection(Of WorkListItem)
     End Sub
 
-    Private Sub PageImportRoute_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub PageUpdateRoute_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         PopulateWorkList()
         WorkListBox.ItemsSource = WorkProgress
         DataContext = Me

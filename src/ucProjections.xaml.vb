@@ -310,7 +310,7 @@ Public Class ucProjections
 	''' This needs a selection in cbxEllFullName. UpdateUI makes sure one exists by falling back to
 	''' index 0.
 	''' </summary>
-	Private Sub SrcEllFname_SelectionChanged() Handles cbxEllFullName.SelectionChanged
+	Private Sub cbxEllFullName_SelectionChanged() Handles cbxEllFullName.SelectionChanged
 		Dim EllDb As New ValrelioDatum.EpsgEllipsoids()
 		Dim CurrentEll As Ellipsoid = EllDb.KnownEllipsoids(Me.cbxEllFullName.SelectedIndex)
 
