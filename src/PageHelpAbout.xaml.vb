@@ -42,7 +42,7 @@ Public Class PageHelpAbout
     End Property
 
     Public Shared ReadOnly DllDependeciesProperty As DependencyProperty =
-            DependencyProperty.Register("DllDependecies", GetType(Collections.ObjectModel.ObservableCollection(Of DllInfos)), GetType(PageExportCsv), New PropertyMetadata(Nothing))
+            DependencyProperty.Register("DllDependecies", GetType(Collections.ObjectModel.ObservableCollection(Of DllInfos)), GetType(PageHelpAbout), New PropertyMetadata(Nothing))
     Public Property DllDependecies As Collections.ObjectModel.ObservableCollection(Of DllInfos)
         Get
             Return GetValue(DllDependeciesProperty)
