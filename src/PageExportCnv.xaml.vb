@@ -119,7 +119,7 @@ Public Class PageExportCnv
             DisableAll()
             Dim ExpDir As String = aF.SelectedPath
             Dim RefCoda As New FileToCoda
-            Dim aCun As New FileToCoda.ExportArguments
+            Dim aArgs As New FileToCoda.ExportArguments
             Dim aDataFields As New FileToCoda.FieldStatus
             aDataFields.HeaderLine = chkHeadLine.IsChecked
             aDataFields.EventNumber = chkEvent.IsChecked
@@ -132,19 +132,19 @@ Public Class PageExportCnv
             aDataFields.FishHeight = chkFishHeight.IsChecked
             aDataFields.FishLayback = chkFishLayback.IsChecked
             aDataFields.FishOffset = chkFishOffset.IsChecked
-            aCun.Fields = aDataFields
+            aArgs.Fields = aDataFields
             Try
                 For Each aT As Object In lbXnav.Items
                     Dim aC As NavManagerCommons.CheckBoxItem = aT
                     If aC.Checked = True Then
                         ' The file name comes from the list entry, so a track file must sit in
                         ' TrackFolder with the .xnav extension.
-                        aCun.TrackFile = FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & aC.Name & ".xnav")
+                        aArgs.TrackFile = FileFunctions.GetXDocumentFromFileName(RefProj.TrackFolder & "\" & aC.Name & ".xnav")
                         Dim aExp As String
                         ' One arguments object serves every track: the field choices stay fixed and
                         ' only TrackFile changes. Tracks are processed one at a time, each awaited
                         ' before the next.
-                        aExp = Await RefCoda.GetCodaDocumentAsync(aCun)
+                        aExp = Await RefCoda.GetCodaDocumentAsync(aArgs)
                         Dim OutPath As String = ExpDir & "\" & aC.Name & ".cnv"
                         ' False overwrites any existing .cnv of the same name. Encoding.UTF8 makes
                         ' StreamWriter write a byte order mark first.

@@ -5,7 +5,7 @@ Public Class PageExportKml
 #Region "Members"
     Private RefProj As NavManagerCommons.NavProject
     Private RefWindow As MainWindow
-    Private DxfStyle As NavManagerCommons.PlotStyle
+    Private KmlStyle As NavManagerCommons.PlotStyle
 
     Public Shared ReadOnly TracksProperty As DependencyProperty =
         DependencyProperty.Register("Tracks",
@@ -55,7 +55,7 @@ Public Class PageExportKml
         InitializeComponent()
         RefWindow = BaseWindow
         RefProj = BaseWindow.ActiveProject
-        DxfStyle = BaseWindow.PlanViewStyle
+        KmlStyle = BaseWindow.PlanViewStyle
         Tracks = New ObservableCollection(Of CheckBoxItem)
         Routes = New ObservableCollection(Of CheckBoxItem)
     End Sub
@@ -74,18 +74,18 @@ Public Class PageExportKml
     End Sub
 
     ''' <summary>
-    ''' This writes the checkbox states into DxfStyle, the style object taken from the main window
+    ''' This writes the checkbox states into KmlStyle, the style object taken from the main window
     ''' in New.
     ''' </summary>
     Private Sub GetUI()
-        DxfStyle.IsTrackLineEnabled = chkTrackLines.IsChecked
-        DxfStyle.IsTrackLabelEnabled = chkTrackLabels.IsChecked
-        DxfStyle.IsTrackSimbolEnabled = chkTrackSimbols.IsChecked
-        DxfStyle.IsRoutePointsEnabled = chkPoints.IsChecked
-        DxfStyle.IsForwardGridFlagEnabled = chkFwdGrid.IsChecked
-        DxfStyle.IsReverseGridFlagEnabled = chkRevGrid.IsChecked
-        DxfStyle.IsForwardEllipsoidFlagEnabled = chkFwdEll.IsChecked
-        DxfStyle.IsReverseEllipsoidFlagEnabled = chkRevEll.IsChecked
+        KmlStyle.IsTrackLineEnabled = chkTrackLines.IsChecked
+        KmlStyle.IsTrackLabelEnabled = chkTrackLabels.IsChecked
+        KmlStyle.IsTrackSimbolEnabled = chkTrackSimbols.IsChecked
+        KmlStyle.IsRoutePointsEnabled = chkPoints.IsChecked
+        KmlStyle.IsForwardGridFlagEnabled = chkFwdGrid.IsChecked
+        KmlStyle.IsReverseGridFlagEnabled = chkRevGrid.IsChecked
+        KmlStyle.IsForwardEllipsoidFlagEnabled = chkFwdEll.IsChecked
+        KmlStyle.IsReverseEllipsoidFlagEnabled = chkRevEll.IsChecked
     End Sub
 
     Private Sub UpdateUI()
@@ -108,14 +108,14 @@ Public Class PageExportKml
             Next
         End If
 
-        chkTrackLines.IsChecked = DxfStyle.IsTrackLineEnabled
-        chkTrackLabels.IsChecked = DxfStyle.IsTrackLabelEnabled
-        chkTrackSimbols.IsChecked = DxfStyle.IsTrackSimbolEnabled
-        chkPoints.IsChecked = DxfStyle.IsRoutePointsEnabled
-        chkFwdGrid.IsChecked = DxfStyle.IsForwardGridFlagEnabled
-        chkRevGrid.IsChecked = DxfStyle.IsReverseGridFlagEnabled
-        chkFwdEll.IsChecked = DxfStyle.IsForwardEllipsoidFlagEnabled
-        chkRevEll.IsChecked = DxfStyle.IsReverseEllipsoidFlagEnabled
+        chkTrackLines.IsChecked = KmlStyle.IsTrackLineEnabled
+        chkTrackLabels.IsChecked = KmlStyle.IsTrackLabelEnabled
+        chkTrackSimbols.IsChecked = KmlStyle.IsTrackSimbolEnabled
+        chkPoints.IsChecked = KmlStyle.IsRoutePointsEnabled
+        chkFwdGrid.IsChecked = KmlStyle.IsForwardGridFlagEnabled
+        chkRevGrid.IsChecked = KmlStyle.IsReverseGridFlagEnabled
+        chkFwdEll.IsChecked = KmlStyle.IsForwardEllipsoidFlagEnabled
+        chkRevEll.IsChecked = KmlStyle.IsReverseEllipsoidFlagEnabled
     End Sub
 
     ''' <summary>
@@ -196,7 +196,7 @@ Public Class PageExportKml
         ' GetUI must run before ExportStyle is set, so the style passed to the exporter carries
         ' the current checkbox choices.
         GetUI()
-        arg.ExportStyle = DxfStyle
+        arg.ExportStyle = KmlStyle
         arg.UseElevation = chkElevation.IsChecked
         arg.CRS = RefProj.ProjectCRS
         Try

@@ -178,54 +178,54 @@ Public Class PageRouteEdit
     End Sub
 
     Private Sub btnApplyPoint_Click(sender As Object, e As RoutedEventArgs) Handles btnApplyPoint.Click
-        ' noerror becomes True when any field fails to parse, and nothing is changed unless it
+        ' hasError becomes True when any field fails to parse, and nothing is changed unless it
         ' stays False. The point fields are checked only for a point row; a segment edit uses the
         ' radius alone.
-        Dim noerror As Boolean = False
+        Dim hasError As Boolean = False
         Dim isPointRow As Boolean = CType(lstRoute.SelectedItem, RouteListEntry).Info01Title = "Point:"
         'check values before doing anything
-        Dim val01 As Double
-        If isPointRow AndAlso Not Double.TryParse(txtPointEast.Text, val01) Then
-            noerror = True
+        Dim eastValue As Double
+        If isPointRow AndAlso Not Double.TryParse(txtPointEast.Text, eastValue) Then
+            hasError = True
             txtPointEast.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HBE, &H8C))
         Else
             txtPointEast.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HFF, &HFF))
         End If
-        Dim val02 As Double
-        If isPointRow AndAlso Not Double.TryParse(txtPointNorth.Text, val02) Then
-            noerror = True
+        Dim northValue As Double
+        If isPointRow AndAlso Not Double.TryParse(txtPointNorth.Text, northValue) Then
+            hasError = True
             txtPointNorth.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HBE, &H8C))
         Else
             txtPointNorth.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HFF, &HFF))
         End If
-        Dim val03 As Double
-        If Not Double.TryParse(txtRadious.Text, val03) Then
-            noerror = True
+        Dim radiusValue As Double
+        If Not Double.TryParse(txtRadious.Text, radiusValue) Then
+            hasError = True
             txtRadious.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HBE, &H8C))
         Else
             txtRadious.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HFF, &HFF))
         End If
 
-        If noerror = False Then
+        If hasError = False Then
             If lstRoute.SelectedIndex = 0 Then
                 ' The combo index is stored directly as the point type, so the item order in
                 ' cbxPointType must match the numeric order of MasterPoint.PointType.
                 RouteDefinitionPoints(0).Type = cbxPointType.SelectedIndex
                 RouteDefinitionPoints(0).Name = txtPointName.Text
-                RouteDefinitionPoints(0).Easting = val01
-                RouteDefinitionPoints(0).Northing = val02
+                RouteDefinitionPoints(0).Easting = eastValue
+                RouteDefinitionPoints(0).Northing = northValue
                 RouteDefinitionPoints(0).Radious = 0.0
             ElseIf CType(lstRoute.SelectedItem, RouteListEntry).Info01Title = "Point:" Then
                 RouteDefinitionPoints(IdToChange).Type = cbxPointType.SelectedIndex
                 RouteDefinitionPoints(IdToChange).Name = txtPointName.Text
-                RouteDefinitionPoints(IdToChange).Easting = val01
-                RouteDefinitionPoints(IdToChange).Northing = val02
+                RouteDefinitionPoints(IdToChange).Easting = eastValue
+                RouteDefinitionPoints(IdToChange).Northing = northValue
                 ' The last point has no following segment, so its radius is forced to 0, as is the
                 ' first point's above.
                 If IdToChange = RouteDefinitionPoints.Count - 1 Then
                     RouteDefinitionPoints(IdToChange).Radious = 0.0
                 Else
-                    RouteDefinitionPoints(IdToChange).Radious = val03
+                    RouteDefinitionPoints(IdToChange).Radious = radiusValue
                 End If
             Else
                 ' Choosing Line leaves the stored radius and direction as they were.
@@ -237,13 +237,13 @@ Public Class PageRouteEdit
                     ' 5. When the check fails, the radius box is marked and the sub exits with the
                     ' panel still open and the list unchanged.
                     If ValrelioMathLib.Geometry.Distance2D(RouteDefinitionPoints(IdToChange).Easting, RouteDefinitionPoints(IdToChange).Northing,
-                       RouteDefinitionPoints(IdToChange + 1).Easting, RouteDefinitionPoints(IdToChange + 1).Northing) >= (val03 * 2.0) Then
-                        noerror = True
+                       RouteDefinitionPoints(IdToChange + 1).Easting, RouteDefinitionPoints(IdToChange + 1).Northing) >= (radiusValue * 2.0) Then
+                        hasError = True
                         txtRadious.Background = New SolidColorBrush(Color.FromRgb(&HFF, &HBE, &H8C))
                         Exit Sub
                     End If
                     RouteDefinitionSegments(IdToChange).IsArc = True
-                    RouteDefinitionSegments(IdToChange).Radious = If(cbxSegmentType.SelectedIndex = 0, 0, val03)
+                    RouteDefinitionSegments(IdToChange).Radious = If(cbxSegmentType.SelectedIndex = 0, 0, radiusValue)
                     RouteDefinitionSegments(IdToChange).IsArcClockwise = (cbxArcDirection.SelectedIndex = 0)
                 End If
             End If
