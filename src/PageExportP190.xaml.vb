@@ -233,7 +233,7 @@ Public Class PageExportP190
 
             ' The longest checked name is only needed to place the slider.
             MaxNameLength = CheckedItems(0).Length
-            '2.Advance to next char Loop, till the max string length is reached.
+            'Advance to next char Loop, till the max string length is reached.
             For vn As Integer = 1 To CheckedItems.Count - 1
                 If CheckedItems(vn).Length > MaxNameLength Then MaxNameLength = CheckedItems(vn).Length
             Next
@@ -438,10 +438,10 @@ Public Class PageExportP190
                 'Step through all Xnav files
                 For Each item As CheckBoxItem In lbXnav.Items
                     If item.Checked Then
-                        'Step 1: Get the Xnav file and put it in the arguments
+                        'Get the Xnav file and put it in the arguments
                         Arguments.TrackFile = GetXDocumentFromFileName(Me.RefProj.TrackFolder + "\" + item.Name + ".xnav")
                         Dim P190result As String = Await Exporter.GetP190DocumentAsync(Arguments)
-                        'Step 3 Makeoutput file path in target folder and store result.
+                        'Make the output file path in the target folder and store the result.
                         Dim outFilename As String = OutFolder + "\" + item.Name + ".190"
                         ' False overwrites an existing output file. UTF8Encoding(False) writes no
                         ' byte-order mark, so the first record starts in column 1.
